@@ -1,0 +1,32 @@
+Public Class ScheduledTasksTools
+    ''' <summary>
+    ''' The name and the action are each wrapped in double quotes so that each reaches schtasks as
+    ''' one argument. Process.Start does not wait for schtasks to finish, so its outcome is not seen
+    ''' here.
+    ''' </summary>
+    Public Shared Sub Create(pName As String, pAction As String, Optional pForceCreate As Boolean = True, Optional pInteractive As Boolean = True)
+        Process.Start("schtasks", "/create /tn " _
+                                    & Chr(34) & pName & Chr(34) _
+                                    & " /tr " _
+                                    & Chr(34) & pAction & Chr(34) _
+                                    & IIf(pForceCreate, " /F", "") _
+                                    & IIf(pInteractive, " /IT", ""))
+    End Sub
+
+    Public Shared Sub Create(pName As String, pAction As String, pdate As Date, Optional pForceCreate As Boolean = True, Optional pInteractive As Boolean = True)
+        Process.Start("schtasks", "/create /tn " _
+                                    & Chr(34) & pName & Chr(34) _
+                                    & " /tr " _
+                                    & Chr(34) & pAction & Chr(34) _
+                                    & " /sc once" _
+                                    & " /sd " & pdate.ToShortDateString() & " /st " & pdate.ToShortTimeString _
+                                    & IIf(pForceCreate, " /F", "") _
+                                    & IIf(pInteractive, " /IT", ""))
+    End Sub
+
+    Public Shared Sub Execute(pName As String)
+        ' Process.Start returns without waiting, so a failed run is not reported to the caller.
+        Process.Start("schtasks", "/RUN /TN " _
+                        & Chr(34) & pName & Chr(34))
+    End Sub
+End Class
