@@ -13,7 +13,7 @@ Public Class ADONETTools
     ''' Runs on the calling thread. The outcome is reported through Background_Execute_Return
     ''' and LastErrorString, not by exception.
     ''' </summary>
-    Public Shared Sub Background_Execute(ByRef ADOdestination As ADODB.Connection, ReqSql As String)
+    Public Shared Sub Background_Execute(ByRef ADOdestination As OdbcConnection, ReqSql As String)
         Dim LocalADONETCn As OdbcConnection
 
         LocalADONETCn = ADOdestination
