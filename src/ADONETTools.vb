@@ -428,7 +428,6 @@ Public Class ADONETTools
             rtemp.Close()
 
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rtemp)
             rtemp = Nothing
             TableExists = True
         Catch ex As Exception
@@ -464,7 +463,7 @@ Public Class ADONETTools
             Case en_DataServerTypes.HANADB
                 rs.Open("SELECT 1 FROM ""SYS"".""PROCEDURES"" WHERE ""SCHEMA_NAME"" = '" & Objets.StrClean(pDataBaseName, False) & "' AND ""PROCEDURE_NAME"" = '" & Objets.StrClean(pProcedureName, False) & "'", pADOCn, Nothing)
             Case en_DataServerTypes.MySQL
-                rs.Open("SELECT 1 FROM `information_schema`.`PARAMETERS` WHERE `ROUTINE_TYPE` = 'PROCEDURE' AND `SPECIFIC_SCHEMA` = '" & Objets.StrClean(pDataBaseName, False) & "' AND `SPECIFIC_NAME` = '" & Objets.StrClean(pProcedureName, False) & "'", pADOCn, Nothing)
+                rs.Open("SELECT 1 FROM `information_schema`.`ROUTINES` WHERE `ROUTINE_TYPE` = 'PROCEDURE' AND `ROUTINE_SCHEMA` = '" & Objets.StrClean(pDataBaseName, False) & "' AND `SPECIFIC_NAME` = '" & Objets.StrClean(pProcedureName, False) & "'", pADOCn, Nothing)
             Case Else
                 rs.Open("SELECT 1 FROM """ & Objets.StrClean(pDataBaseName, False) & """.""sys"".""procedures"" WHERE ""name"" = '" & Objets.StrClean(pProcedureName, False) & "'", pADOCn, Nothing)
         End Select
@@ -478,7 +477,7 @@ Public Class ADONETTools
             Case en_DataServerTypes.HANADB
                 rs.Open("SELECT 1 FROM ""SYS"".""FUNCTIONS"" WHERE ""SCHEMA_NAME"" = '" & Objets.StrClean(pDataBaseName, False) & "' AND ""FUNCTION_NAME"" = '" & Objets.StrClean(pFunctionName, False) & "'", pADOCn, Nothing)
             Case en_DataServerTypes.MySQL
-                rs.Open("SELECT 1 FROM `information_schema`.`ROUTINES` WHERE `ROUTINE_TYPE` = 'FUNCTION' AND `SPECIFIC_SCHEMA` = '" & Objets.StrClean(pDataBaseName, False) & "' AND `SPECIFIC_NAME` = '" & Objets.StrClean(pFunctionName, False) & "'", pADOCn, Nothing)
+                rs.Open("SELECT 1 FROM `information_schema`.`ROUTINES` WHERE `ROUTINE_TYPE` = 'FUNCTION' AND `ROUTINE_SCHEMA` = '" & Objets.StrClean(pDataBaseName, False) & "' AND `SPECIFIC_NAME` = '" & Objets.StrClean(pFunctionName, False) & "'", pADOCn, Nothing)
             Case Else
                 ' The type list covers SQL Server's scalar, inline, table-valued and CLR
                 ' function kinds.
@@ -633,9 +632,9 @@ Public Class ADONETTools
             sbValeursInsert.Append(") VALUES (")
 
             For i = 0 To ColCount
-                ' Fields with Type 128 or 204 are left out of both the column list and the
+                ' Fields whose Type holds BINARY are left out of both the column list and the
                 ' values.
-                If Not rsource.Fields(i).Type = 128 And Not rsource.Fields(i).Type = 204 Then
+                If Not rsource.Fields(i).Type.Contains("BINARY") Then
                     NomChamp = Objets.CleanNomChamp(rsource.Fields(i).Name)
                     OField = rsource.Fields(i).Value
 
@@ -924,7 +923,7 @@ L0:
         Public Function PrepareImediate() As Boolean
 
             Try
-                For Each o In params
+                For Each o As String In params
 
                     If _Command.Parameters.Contains(o) Then
                         _Command.Parameters.Item(o).Value = DBNull.Value
