@@ -5,7 +5,7 @@ set -e
 ROOT="$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)"
 RUN=/var/tmp/obsatix
 SUDO=""; [ "$(id -u)" = 0 ] || SUDO=sudo
-PKGS="mono-complete xvfb xauth unixodbc unixodbc-dev odbc-mariadb mariadb-server mariadb-client cups-daemon cups-client cups-bsd gcc make libcups2-dev"
+PKGS="mono-complete xvfb xauth unixodbc unixodbc-dev odbc-mariadb mariadb-server mariadb-client cups-daemon cups-client cups-bsd cups-core-drivers gcc make libcups2-dev"
 if ! dpkg -s $PKGS >/dev/null 2>&1; then
     $SUDO apt-get update -qq
     DEBIAN_FRONTEND=noninteractive $SUDO apt-get install -y -qq --no-install-recommends $PKGS >/dev/null
@@ -35,8 +35,21 @@ if ! lpstat -r 2>/dev/null | grep -q 'is running'; then
 fi
 export OBSATIX_PRINTER_DIR="$RUN/printers"
 mkdir -p "$OBSATIX_PRINTER_DIR"; chmod 777 "$OBSATIX_PRINTER_DIR"
+# A "-m raw" queue with a file: device writes nothing (no filter runs): this driver passes the job's
+# bytes unchanged through gziptoany (cups-core-drivers) into the file.
+printf '%s\n' '*PPD-Adobe: "4.3"' '*NickName: "ObsaTix raw file"' '*cupsFilter: "application/vnd.cups-raw 0 gziptoany"' \
+    '*cupsFilter: "application/octet-stream 0 gziptoany"' '*cupsFilter: "text/plain 0 gziptoany"' > "$RUN/rawfile.ppd"
 for q in ObsaTixA ObsaTixB; do
-    lpstat -p $q >/dev/null 2>&1 || $SUDO lpadmin -p $q -E -v "file://$OBSATIX_PRINTER_DIR/$q.out" -m raw
+    if ! lpstat -p $q >/dev/null 2>&1 || ! $SUDO test -f /etc/cups/ppd/$q.ppd; then
+        $SUDO lpadmin -p $q -E -v "file://$OBSATIX_PRINTER_DIR/$q.out" -P "$RUN/rawfile.ppd" 2>&1 | { grep -v deprecated >&2 || true; }
+    fi
 done
+
+# The stand-ins of stubs/ for Windows pieces: native libraries (winspool.drv, ODBCCP32.DLL) on the
+# library path under the names Mono probes, commands (rundll32, schtasks) on the PATH.
+make -s -C "$ROOT/stubs/native"
+case ":${LD_LIBRARY_PATH:-}:" in *":$ROOT/stubs/native:"*) ;; *) export LD_LIBRARY_PATH="$ROOT/stubs/native${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}" ;; esac
+case ":$PATH:" in *":$ROOT/stubs/cmd:"*) ;; *) export PATH="$ROOT/stubs/cmd:$PATH" ;; esac
+export OBSATIX_SCHTASKS_FILE="$RUN/schtasks.tasks"
 
 export MONO_IOMAP=all

@@ -14,9 +14,9 @@ Public Class ODBClib
     Public Const SQL_SUCCESS = 0
     Public Const SQL_FETCH_NEXT = 1
 
-    Public Declare Function SQLDataSources Lib "ODBC32.DLL" (ByVal henv As Integer, ByVal fDirection As Short, ByVal szDSN As String, ByVal cbDSNMax As Short, ByRef pcbDSN As Short, ByVal szDescription As String, ByVal cbDescriptionMax As Short, ByRef pcbDescription As Short) As Short
+    Public Declare Function SQLDataSources Lib "ODBC32.DLL" (ByVal henv As IntPtr, ByVal fDirection As Short, ByVal szDSN As String, ByVal cbDSNMax As Short, ByRef pcbDSN As Short, ByVal szDescription As String, ByVal cbDescriptionMax As Short, ByRef pcbDescription As Short) As Short
 
-    Public Declare Function SQLAllocEnv Lib "ODBC32.DLL" (ByRef env As Integer) As Short
+    Public Declare Function SQLAllocEnv Lib "ODBC32.DLL" (ByRef env As IntPtr) As Short
 
     Private Declare Function SQLConfigDataSource Lib "ODBCCP32.DLL" Alias "SQLConfigDataSource" (ByVal hwndParent As Integer, ByVal fRequest As Integer, ByVal lpszDriver As String, ByVal lpszAttributes As String) As Integer
 
@@ -25,15 +25,15 @@ Public Class ODBClib
     ' -----------------------------------------------------------
 
     Public Function CreerDSN(ByRef DriverODBC As String, ByRef Parametres As String) As Integer
-
+        Return SQLConfigDataSource(0, ODBC_ADD_DSN, DriverODBC, Parametres)
     End Function
 
     Public Function ModifDSN(ByRef DriverODBC As String, ByRef Parametres As String) As Integer
-
+        Return SQLConfigDataSource(0, ODBC_CONFIG_DSN, DriverODBC, Parametres)
     End Function
 
     Public Function SupprimerDSN(ByRef DriverODBC As String, ByRef Parametres As String) As Integer
-
+        Return SQLConfigDataSource(0, ODBC_REMOVE_DSN, DriverODBC, Parametres)
     End Function
 
     ' Fonction listant les Datasource systèmes installés
@@ -46,7 +46,7 @@ Public Class ODBClib
         Dim DescLen As Short
         Dim SourceSt As String
         Dim DescSt As String
-        Dim env As Integer
+        Dim env As IntPtr
 
         ' Any failure below is skipped silently, so the list can end up holding only the "(Aucun)"
         ' entry.
