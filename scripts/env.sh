@@ -41,7 +41,7 @@ printf '%s\n' '*PPD-Adobe: "4.3"' '*NickName: "ObsaTix raw file"' '*cupsFilter: 
     '*cupsFilter: "application/octet-stream 0 gziptoany"' '*cupsFilter: "text/plain 0 gziptoany"' > "$RUN/rawfile.ppd"
 for q in ObsaTixA ObsaTixB; do
     if ! lpstat -p $q >/dev/null 2>&1 || ! $SUDO test -f /etc/cups/ppd/$q.ppd; then
-        $SUDO lpadmin -p $q -E -v "file://$OBSATIX_PRINTER_DIR/$q.out" -P "$RUN/rawfile.ppd" 2>&1 | { grep -v deprecated >&2 || true; }
+        $SUDO lpadmin -p $q -E -v "file://$OBSATIX_PRINTER_DIR/$q.out" -P "$RUN/rawfile.ppd"
     fi
 done
 

@@ -18,22 +18,23 @@ Public Class ODBClib
 
     Public Declare Function SQLAllocEnv Lib "ODBC32.DLL" (ByRef env As IntPtr) As Short
 
-    Private Declare Function SQLConfigDataSource Lib "ODBCCP32.DLL" Alias "SQLConfigDataSource" (ByVal hwndParent As Integer, ByVal fRequest As Integer, ByVal lpszDriver As String, ByVal lpszAttributes As String) As Integer
+    ' The attributes go as bytes: Mono cuts a String argument at its first NUL, and the pairs are NUL-separated.
+    Private Declare Function SQLConfigDataSource Lib "ODBCCP32.DLL" Alias "SQLConfigDataSource" (ByVal hwndParent As Integer, ByVal fRequest As Integer, ByVal lpszDriver As String, ByVal lpszAttributes As Byte()) As Integer
 
     ' -----------------------------------------------------------
     ' MÉTHODES PUBLIQUES
     ' -----------------------------------------------------------
 
     Public Function CreerDSN(ByRef DriverODBC As String, ByRef Parametres As String) As Integer
-        Return SQLConfigDataSource(0, ODBC_ADD_DSN, DriverODBC, Parametres)
+        Return SQLConfigDataSource(0, ODBC_ADD_DSN, DriverODBC, Text.Encoding.Default.GetBytes(Parametres & vbNullChar))
     End Function
 
     Public Function ModifDSN(ByRef DriverODBC As String, ByRef Parametres As String) As Integer
-        Return SQLConfigDataSource(0, ODBC_CONFIG_DSN, DriverODBC, Parametres)
+        Return SQLConfigDataSource(0, ODBC_CONFIG_DSN, DriverODBC, Text.Encoding.Default.GetBytes(Parametres & vbNullChar))
     End Function
 
     Public Function SupprimerDSN(ByRef DriverODBC As String, ByRef Parametres As String) As Integer
-        Return SQLConfigDataSource(0, ODBC_REMOVE_DSN, DriverODBC, Parametres)
+        Return SQLConfigDataSource(0, ODBC_REMOVE_DSN, DriverODBC, Text.Encoding.Default.GetBytes(Parametres & vbNullChar))
     End Function
 
     ' Fonction listant les Datasource systèmes installés

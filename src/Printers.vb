@@ -36,6 +36,8 @@ Public Class Printers
     ''' <returns>Default printer name</returns>
     Public Shared Function GetDefaultPrinter() As String
         Dim settings As PrinterSettings
+        ' Mono reads the default printer again only along with the list of installed printers.
+        GetPrintersList()
         settings = New PrinterSettings
         Try
             ' A new PrinterSettings points at the default printer. Any exception while reading the

@@ -1,6 +1,6 @@
 /* Stands for ODBCCP32.DLL, the Windows ODBC installer, for its SQLConfigDataSource: adds, changes or
  * removes a (user) DSN through unixODBC's odbcinst, in the odbc.ini files that unixODBC's
- * SQLDataSources lists. Built by stubs/native/Makefile as libODBCCP32.so, the name Mono probes for
+ * SQLDataSources lists. Built by stubs/native/Makefile as libODBCCP32.DLL.so, the name Mono probes for
  * "ODBCCP32.DLL". */
 #include <string.h>
 #include <strings.h>
