@@ -158,6 +158,7 @@ Public Class ExecutionProperties
     Public Shared Function FromXML(ByVal sXML As String) As ExecutionProperties
         Try
             Dim formatter As New System.Runtime.Serialization.Formatters.Soap.SoapFormatter()
+            sXML = sXML.Replace(" xsi:type=""xsd:dateTime""", "") ' Mono cannot read typed dates; as text, GetDateTime converts them
             Dim bytes(0 To (2 * sXML.Length())) As Byte
             System.Text.Encoding.UTF8.GetBytes(sXML, 0, sXML.Length, bytes, 0)
             Dim obStream As New System.IO.MemoryStream(bytes)

@@ -52,7 +52,8 @@ Public Class Objets
 
     ''' <summary>
     ''' The text of a number written as a SQL number literal: spaces dropped, "," taken as the
-    ''' decimal point. pKeepOtherChars keeps the characters that are not part of a number (else
+    ''' decimal point, an exponent after a digit kept ("1E-05", as Double.ToString writes small
+    ''' numbers). pKeepOtherChars keeps the characters that are not part of a number (else
     ''' they are left out); pDecimalComma reads "," as the decimal point; pEmptyAsNull gives NULL
     ''' for a text that holds no number (else 0).
     ''' </summary>
@@ -61,7 +62,8 @@ Public Class Objets
         For Each c As Char In If(pText, "")
             If c = " "c OrElse c = ChrW(160) Then Continue For
             If c = ","c AndAlso pDecimalComma Then c = "."c
-            If pKeepOtherChars OrElse Char.IsDigit(c) OrElse c = "."c OrElse c = "-"c OrElse c = "+"c Then sb.Append(c)
+            Dim isExponent As Boolean = (c = "E"c OrElse c = "e"c) AndAlso sb.Length > 0 AndAlso Char.IsDigit(sb(sb.Length - 1))
+            If pKeepOtherChars OrElse Char.IsDigit(c) OrElse c = "."c OrElse c = "-"c OrElse c = "+"c OrElse isExponent Then sb.Append(c)
         Next
         If sb.Length = 0 Then Return If(pEmptyAsNull, "NULL", "0")
         Return sb.ToString()
@@ -176,7 +178,8 @@ Public Class Objets
     ''' <summary>
     ''' A machine-wide setting, one store for every user: the registry's LocalMachine hive under
     ''' Software\pApp\pSection, or under pRootKey\pApp\pSection when pRootKey is given.
-    ''' pDefault when it is missing.
+    ''' pDefault when it is missing. Under Mono this hive is the directory /etc/mono/registry,
+    ''' which the process user here (root) writes; a value saved there is read by other processes.
     ''' </summary>
     Public Shared Function GlobalGetSetting(ByVal pApp As String, ByVal pSection As String, ByVal pKey As String, Optional ByVal pDefault As String = "", Optional ByVal pRootKey As String = Nothing) As String
         Using k As RegistryKey = Registry.LocalMachine.OpenSubKey(GlobalKeyPath(pApp, pSection, pRootKey))
