@@ -214,7 +214,8 @@ Public Class DataGridViewTools
             ClipBoardData = iData.GetData(DataFormats.Text)
 
             'on declare le delimiteur de lignes
-            ClipBoardLines = ClipBoardData.Split(New String() {vbCrLf}, StringSplitOptions.None)
+            ' Mono's DataGridView.GetClipboardContent ends its text rows with vbLf alone.
+            ClipBoardLines = ClipBoardData.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
             Dim dgRowIndex As Integer = -1
 
             'on cherche l'index le plus petit celui de la ligne sélectionnés
@@ -241,7 +242,8 @@ Public Class DataGridViewTools
                     Dim ClipBoardColumns As String() = Ligne.Substring(Ligne.IndexOf(vbTab) + 1).Split(New String() {vbTab}, StringSplitOptions.None)
                     ' The field count must equal the visible column count. The first mismatch
                     ' stops the paste, and rows already inserted stay.
-                    If (ClipBoardColumns.Length <> pDataGridView.Columns.GetColumnCount(DataGridViewElementStates.Visible)) Then
+                    ' The visible columns are counted by hand: Mono's Columns.GetColumnCount answers 0.
+                    If (ClipBoardColumns.Length <> pDataGridView.Columns.Cast(Of DataGridViewColumn).Count(Function(col) col.Visible)) Then
                         MsgBox("Impossible de coller les données du presse papier. Nombre de colones incorrectes", MsgBoxStyle.Exclamation, "Coller")
                         Exit For
                     End If
