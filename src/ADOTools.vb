@@ -318,7 +318,7 @@ Public Class ADOTools
                 If Not MyTable.StartsWith("[") AndAlso Not MyTable.StartsWith("""") Then MyTable = "[" & MyTable & "]"
                 pTB.Open("SELECT * FROM " & MyTable & " WHERE 1=2", pADOcn)
                 pTB.Close()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pTB) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
 
                 pTB = Nothing
                 Return True
@@ -356,7 +356,7 @@ Public Class ADOTools
                 If Not MyTable.StartsWith("[") AndAlso Not MyTable.StartsWith("""") Then MyTable = """" & MyTable & """"
                 pTB.Open("SELECT * FROM " & MyTable & " WHERE 1=2", pADOcn)
                 pTB.Close()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pTB) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
 
                 pTB = Nothing
                 Return True
@@ -1126,7 +1126,7 @@ Public Class ADOTools
         Else
             GetSelect = RecordSet.Fields(0).Value
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(RecordSet)
+        If System.Runtime.InteropServices.Marshal.IsComObject(RecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RecordSet)
         RecordSet = Nothing
 
     End Function
@@ -1148,7 +1148,7 @@ Public Class ADOTools
             RecordSet.MoveNext()
         Loop
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(RecordSet)
+        If System.Runtime.InteropServices.Marshal.IsComObject(RecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RecordSet)
         RecordSet = Nothing
 
         Return ColRet
@@ -2099,7 +2099,7 @@ L0:
             End If
 
             rdotb.Close()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rdotb)
+            If System.Runtime.InteropServices.Marshal.IsComObject(rdotb) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rdotb)
 
             If LastErrorString <> "" Then Throw New Exception(LastErrorString & vbNewLine & "LastInsert : " & Verbose)
 
@@ -2401,11 +2401,42 @@ L0:
     End Function
 
     Public Shared Function RecordSetToDataTable(ByRef pTB As ADODB.Recordset, Optional pTableName As String = "") As DataTable
-        Dim OleDbDataAdapter1 As New System.Data.OleDb.OleDbDataAdapter()
         Dim DataTable1 As New DataTable()
         If pTableName <> "" Then DataTable1.TableName = pTableName
-        OleDbDataAdapter1.Fill(DataTable1, pTB)
+        For i As Integer = 0 To pTB.Fields.Count - 1
+            DataTable1.Columns.Add(pTB.Fields(i).Name, ADOTypeToType(pTB.Fields(i).Type))
+        Next
+        Do Until pTB.EOF
+            Dim Values(pTB.Fields.Count - 1) As Object
+            For i As Integer = 0 To pTB.Fields.Count - 1
+                Values(i) = pTB.Fields(i).Value
+            Next
+            DataTable1.Rows.Add(Values)
+            pTB.MoveNext()
+        Loop
         Return DataTable1
+    End Function
+
+    Private Shared Function ADOTypeToType(pType As ADODB.DataTypeEnum) As Type
+        Select Case pType
+            Case ADODB.DataTypeEnum.adTinyInt : Return GetType(SByte)
+            Case ADODB.DataTypeEnum.adUnsignedTinyInt : Return GetType(Byte)
+            Case ADODB.DataTypeEnum.adSmallInt : Return GetType(Short)
+            Case ADODB.DataTypeEnum.adUnsignedSmallInt : Return GetType(UShort)
+            Case ADODB.DataTypeEnum.adInteger : Return GetType(Integer)
+            Case ADODB.DataTypeEnum.adUnsignedInt : Return GetType(UInteger)
+            Case ADODB.DataTypeEnum.adBigInt : Return GetType(Long)
+            Case ADODB.DataTypeEnum.adUnsignedBigInt : Return GetType(ULong)
+            Case ADODB.DataTypeEnum.adSingle : Return GetType(Single)
+            Case ADODB.DataTypeEnum.adDouble : Return GetType(Double)
+            Case ADODB.DataTypeEnum.adCurrency, ADODB.DataTypeEnum.adDecimal, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adVarNumeric : Return GetType(Decimal)
+            Case ADODB.DataTypeEnum.adBoolean : Return GetType(Boolean)
+            Case ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTimeStamp : Return GetType(Date)
+            Case ADODB.DataTypeEnum.adDBTime : Return GetType(TimeSpan)
+            Case ADODB.DataTypeEnum.adBSTR, ADODB.DataTypeEnum.adChar, ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adLongVarChar, ADODB.DataTypeEnum.adWChar, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adLongVarWChar : Return GetType(String)
+            Case ADODB.DataTypeEnum.adBinary, ADODB.DataTypeEnum.adVarBinary, ADODB.DataTypeEnum.adLongVarBinary : Return GetType(Byte())
+            Case Else : Return GetType(Object)
+        End Select
     End Function
 
     Public Shared Function QueryToDataTable(pReqSql As String, ByVal pADOCn As ADODB.Connection, Optional pTableName As String = "") As DataTable
@@ -2574,7 +2605,7 @@ L0:
         Loop
 
         pTB.Close()
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
+        If System.Runtime.InteropServices.Marshal.IsComObject(pTB) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
 
         If pTryKeepVal AndAlso pComboBox.Items.Contains(strCurVal) Then
             pComboBox.Text = strCurVal
