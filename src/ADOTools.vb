@@ -1539,7 +1539,10 @@ L0:
     ''' <param name="ChampCleWhere">champ clé primaire utilisé pour die.</param>
     ''' <param name="ChampTitre">champ de libellé à afficher.</param>
     '''
-    ''' <remarks></remarks>
+    ''' <remarks>Chaque ligne d'une requête est cherchée dans l'autre requête par
+    ''' "WHERE ChampCleWhere = ?" (ou "AND ..." si la requête a déjà un WHERE), ChampCleWhere étant la
+    ''' clé telle qu'elle s'écrit dans ce WHERE (ex. "t.id") et ChampCle son nom de colonne dans le
+    ''' résultat. Renvoie une ligne par différence, "" si les deux résultats concordent.</remarks>
     ''' 
     Public Shared Function DiffTables(ByVal ADOcn1 As ADODB.Connection,
                                       ByVal ADOcn2 As ADODB.Connection,
@@ -1549,7 +1552,44 @@ L0:
                                       ByVal ChampCleWhere As String,
                                       ByVal ChampTitre As String) As String
 
-        Return CStr(False)
+        ' Les lignes d'une requête dont la clé vaut pCle, la clé passée en paramètre.
+        Dim GetRowsByKey = Function(pADOcn As ADODB.Connection, pReqSql As String, pCle As Object) As DataTable
+                               Dim Cmd As New ADODB.Command
+                               Cmd.ActiveConnection = pADOcn
+                               Cmd.CommandText = pReqSql & If(Text.RegularExpressions.Regex.IsMatch(pReqSql, "\bWHERE\b", Text.RegularExpressions.RegexOptions.IgnoreCase), " AND ", " WHERE ") & ChampCleWhere & " = ?"
+                               Cmd.Parameters(ChampCle).Value = pCle
+                               Return RecordSetToDataTable(Cmd.Execute())
+                           End Function
+
+        Dim Diff As New Text.StringBuilder
+        Dim dt1 As DataTable = QueryToDataTable(ReqSql1, ADOcn1)
+        Dim dt2 As DataTable = QueryToDataTable(ReqSql2, ADOcn2)
+
+        For Each r1 As DataRow In dt1.Rows
+            Dim Titre As String = Objets.GetStr(r1(ChampTitre))
+            Dim Rows2 As DataTable = GetRowsByKey(ADOcn2, ReqSql2, r1(ChampCle))
+            If Rows2.Rows.Count = 0 Then
+                Diff.Append(Titre & " : absent de la requête 2" & vbNewLine)
+                Continue For
+            End If
+            Dim r2 As DataRow = Rows2.Rows(0)
+            For Each c As DataColumn In dt1.Columns
+                If Not Rows2.Columns.Contains(c.ColumnName) Then Continue For
+                Dim v1 As Object = r1(c.ColumnName)
+                Dim v2 As Object = r2(c.ColumnName)
+                If If(IsDBNull(v1) OrElse IsDBNull(v2), IsDBNull(v1) <> IsDBNull(v2), v1 <> v2) Then
+                    Diff.Append(Titre & " : " & c.ColumnName & " = " & Objets.GetStr(v1) & " / " & Objets.GetStr(v2) & vbNewLine)
+                End If
+            Next
+        Next
+
+        For Each r2 As DataRow In dt2.Rows
+            If GetRowsByKey(ADOcn1, ReqSql1, r2(ChampCle)).Rows.Count = 0 Then
+                Diff.Append(Objets.GetStr(r2(ChampTitre)) & " : absent de la requête 1" & vbNewLine)
+            End If
+        Next
+
+        Return Diff.ToString
     End Function
 
     Public Shared Function AddIndex_Access(ByRef ADOcn As ADODB.Connection, ByVal pTable As String, ByVal pNomIndex As String, ByVal pChamps As String, Optional ByVal UseMultiThread As Boolean = False) As Boolean

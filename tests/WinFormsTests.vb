@@ -64,7 +64,7 @@ Public Class WinFormsTests
         Dim dt = DataGridViewTools.DGVToDataTable(g, True)
         Assert.Equal("A", dt.Columns.Cast(Of DataColumn).Single.ColumnName)
         Assert.Equal("Col A", dt.Columns(0).Caption)
-        Assert.Equal(2, dt.Rows.Count)
+        Assert.Equal(2, dt.Rows.Count) ' the new-row placeholder comes along
         Assert.Equal("a2", dt.Rows(0)(0))
 
         DataGridViewTools.DeleteAllRow(g)
@@ -173,5 +173,25 @@ Public Class WinFormsTests
         Next
         Assert.Equal(ADOTools.en_DataServerTypes.MySQL, ADOTools.Str2ServerType("MySQL"))
         Assert.Throws(Of ArgumentException)(Function() ADOTools.Str2ServerType("Oracle"))
+    End Sub
+    <Fact>
+    Public Sub CBLoadFromQuery_ItemsDupletsKeepValue()
+        Dim cn = ADOTools.CreateADOCnx(TestEnv.OdbcString)
+        cn.Execute("DROP TABLE IF EXISTS ui_cb; CREATE TABLE ui_cb (code varchar(5), nom varchar(20)); INSERT INTO ui_cb VALUES ('01', 'Paris'), ('13', 'Marseille')")
+        Dim cb As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+        ADOTools.CBLoadFromQuery(cb, cn, "SELECT nom FROM ui_cb ORDER BY code")
+        cb.SelectedIndex = 1
+        ADOTools.CBLoadFromQuery(cb, cn, "SELECT nom FROM ui_cb ORDER BY nom", True)
+        Assert.Equal({"Marseille", "Paris"}, cb.Items.Cast(Of String))
+        Assert.Equal(0, cb.SelectedIndex)
+        ADOTools.CBLoadFromQuery(cb, cn, "SELECT nom FROM ui_cb ORDER BY code")
+        Assert.Equal(-1, cb.SelectedIndex)
+
+        ADOTools.CBLoadFromQuery(cb, cn, "SELECT code, nom FROM ui_cb ORDER BY code", pUseDuplet:=True)
+        ADOTools.CBLoadFromQuery(cb, cn, "SELECT '75', 'Paris 2'", False, True, True)
+        Assert.Equal("Paris|Marseille|Paris 2", String.Join("|", cb.Items.Cast(Of Duplet)))
+        Duplet.SelectCodeInCB(cb, "13")
+        Assert.Equal("Marseille", cb.Text)
+        cn.Execute("DROP TABLE ui_cb")
     End Sub
 End Class
