@@ -318,7 +318,7 @@ Public Class ADOTools
                 If Not MyTable.StartsWith("[") AndAlso Not MyTable.StartsWith("""") Then MyTable = "[" & MyTable & "]"
                 pTB.Open("SELECT * FROM " & MyTable & " WHERE 1=2", pADOcn)
                 pTB.Close()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pTB) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
 
                 pTB = Nothing
                 Return True
@@ -356,7 +356,7 @@ Public Class ADOTools
                 If Not MyTable.StartsWith("[") AndAlso Not MyTable.StartsWith("""") Then MyTable = """" & MyTable & """"
                 pTB.Open("SELECT * FROM " & MyTable & " WHERE 1=2", pADOcn)
                 pTB.Close()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pTB) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
 
                 pTB = Nothing
                 Return True
@@ -1126,7 +1126,7 @@ Public Class ADOTools
         Else
             GetSelect = RecordSet.Fields(0).Value
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(RecordSet)
+        If System.Runtime.InteropServices.Marshal.IsComObject(RecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RecordSet)
         RecordSet = Nothing
 
     End Function
@@ -1148,7 +1148,7 @@ Public Class ADOTools
             RecordSet.MoveNext()
         Loop
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(RecordSet)
+        If System.Runtime.InteropServices.Marshal.IsComObject(RecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RecordSet)
         RecordSet = Nothing
 
         Return ColRet
@@ -1539,7 +1539,10 @@ L0:
     ''' <param name="ChampCleWhere">champ clé primaire utilisé pour die.</param>
     ''' <param name="ChampTitre">champ de libellé à afficher.</param>
     '''
-    ''' <remarks></remarks>
+    ''' <remarks>Chaque ligne d'une requête est cherchée dans l'autre requête par
+    ''' "WHERE ChampCleWhere = ?" (ou "AND ..." si la requête a déjà un WHERE), ChampCleWhere étant la
+    ''' clé telle qu'elle s'écrit dans ce WHERE (ex. "t.id") et ChampCle son nom de colonne dans le
+    ''' résultat. Renvoie une ligne par différence, "" si les deux résultats concordent.</remarks>
     ''' 
     Public Shared Function DiffTables(ByVal ADOcn1 As ADODB.Connection,
                                       ByVal ADOcn2 As ADODB.Connection,
@@ -1549,7 +1552,44 @@ L0:
                                       ByVal ChampCleWhere As String,
                                       ByVal ChampTitre As String) As String
 
-        Return CStr(False)
+        ' Les lignes d'une requête dont la clé vaut pCle, la clé passée en paramètre.
+        Dim GetRowsByKey = Function(pADOcn As ADODB.Connection, pReqSql As String, pCle As Object) As DataTable
+                               Dim Cmd As New ADODB.Command
+                               Cmd.ActiveConnection = pADOcn
+                               Cmd.CommandText = pReqSql & If(Text.RegularExpressions.Regex.IsMatch(pReqSql, "\bWHERE\b", Text.RegularExpressions.RegexOptions.IgnoreCase), " AND ", " WHERE ") & ChampCleWhere & " = ?"
+                               Cmd.Parameters(ChampCle).Value = pCle
+                               Return RecordSetToDataTable(Cmd.Execute())
+                           End Function
+
+        Dim Diff As New Text.StringBuilder
+        Dim dt1 As DataTable = QueryToDataTable(ReqSql1, ADOcn1)
+        Dim dt2 As DataTable = QueryToDataTable(ReqSql2, ADOcn2)
+
+        For Each r1 As DataRow In dt1.Rows
+            Dim Titre As String = Objets.GetStr(r1(ChampTitre))
+            Dim Rows2 As DataTable = GetRowsByKey(ADOcn2, ReqSql2, r1(ChampCle))
+            If Rows2.Rows.Count = 0 Then
+                Diff.Append(Titre & " : absent de la requête 2" & vbNewLine)
+                Continue For
+            End If
+            Dim r2 As DataRow = Rows2.Rows(0)
+            For Each c As DataColumn In dt1.Columns
+                If Not Rows2.Columns.Contains(c.ColumnName) Then Continue For
+                Dim v1 As Object = r1(c.ColumnName)
+                Dim v2 As Object = r2(c.ColumnName)
+                If If(IsDBNull(v1) OrElse IsDBNull(v2), IsDBNull(v1) <> IsDBNull(v2), v1 <> v2) Then
+                    Diff.Append(Titre & " : " & c.ColumnName & " = " & Objets.GetStr(v1) & " / " & Objets.GetStr(v2) & vbNewLine)
+                End If
+            Next
+        Next
+
+        For Each r2 As DataRow In dt2.Rows
+            If GetRowsByKey(ADOcn1, ReqSql1, r2(ChampCle)).Rows.Count = 0 Then
+                Diff.Append(Objets.GetStr(r2(ChampTitre)) & " : absent de la requête 1" & vbNewLine)
+            End If
+        Next
+
+        Return Diff.ToString
     End Function
 
     Public Shared Function AddIndex_Access(ByRef ADOcn As ADODB.Connection, ByVal pTable As String, ByVal pNomIndex As String, ByVal pChamps As String, Optional ByVal UseMultiThread As Boolean = False) As Boolean
@@ -2099,7 +2139,7 @@ L0:
             End If
 
             rdotb.Close()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rdotb)
+            If System.Runtime.InteropServices.Marshal.IsComObject(rdotb) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rdotb)
 
             If LastErrorString <> "" Then Throw New Exception(LastErrorString & vbNewLine & "LastInsert : " & Verbose)
 
@@ -2401,11 +2441,42 @@ L0:
     End Function
 
     Public Shared Function RecordSetToDataTable(ByRef pTB As ADODB.Recordset, Optional pTableName As String = "") As DataTable
-        Dim OleDbDataAdapter1 As New System.Data.OleDb.OleDbDataAdapter()
         Dim DataTable1 As New DataTable()
         If pTableName <> "" Then DataTable1.TableName = pTableName
-        OleDbDataAdapter1.Fill(DataTable1, pTB)
+        For i As Integer = 0 To pTB.Fields.Count - 1
+            DataTable1.Columns.Add(pTB.Fields(i).Name, ADOTypeToType(pTB.Fields(i).Type))
+        Next
+        Do Until pTB.EOF
+            Dim Values(pTB.Fields.Count - 1) As Object
+            For i As Integer = 0 To pTB.Fields.Count - 1
+                Values(i) = pTB.Fields(i).Value
+            Next
+            DataTable1.Rows.Add(Values)
+            pTB.MoveNext()
+        Loop
         Return DataTable1
+    End Function
+
+    Private Shared Function ADOTypeToType(pType As ADODB.DataTypeEnum) As Type
+        Select Case pType
+            Case ADODB.DataTypeEnum.adTinyInt : Return GetType(SByte)
+            Case ADODB.DataTypeEnum.adUnsignedTinyInt : Return GetType(Byte)
+            Case ADODB.DataTypeEnum.adSmallInt : Return GetType(Short)
+            Case ADODB.DataTypeEnum.adUnsignedSmallInt : Return GetType(UShort)
+            Case ADODB.DataTypeEnum.adInteger : Return GetType(Integer)
+            Case ADODB.DataTypeEnum.adUnsignedInt : Return GetType(UInteger)
+            Case ADODB.DataTypeEnum.adBigInt : Return GetType(Long)
+            Case ADODB.DataTypeEnum.adUnsignedBigInt : Return GetType(ULong)
+            Case ADODB.DataTypeEnum.adSingle : Return GetType(Single)
+            Case ADODB.DataTypeEnum.adDouble : Return GetType(Double)
+            Case ADODB.DataTypeEnum.adCurrency, ADODB.DataTypeEnum.adDecimal, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adVarNumeric : Return GetType(Decimal)
+            Case ADODB.DataTypeEnum.adBoolean : Return GetType(Boolean)
+            Case ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTimeStamp : Return GetType(Date)
+            Case ADODB.DataTypeEnum.adDBTime : Return GetType(TimeSpan)
+            Case ADODB.DataTypeEnum.adBSTR, ADODB.DataTypeEnum.adChar, ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adLongVarChar, ADODB.DataTypeEnum.adWChar, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adLongVarWChar : Return GetType(String)
+            Case ADODB.DataTypeEnum.adBinary, ADODB.DataTypeEnum.adVarBinary, ADODB.DataTypeEnum.adLongVarBinary : Return GetType(Byte())
+            Case Else : Return GetType(Object)
+        End Select
     End Function
 
     Public Shared Function QueryToDataTable(pReqSql As String, ByVal pADOCn As ADODB.Connection, Optional pTableName As String = "") As DataTable
@@ -2574,7 +2645,7 @@ L0:
         Loop
 
         pTB.Close()
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
+        If System.Runtime.InteropServices.Marshal.IsComObject(pTB) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
 
         If pTryKeepVal AndAlso pComboBox.Items.Contains(strCurVal) Then
             pComboBox.Text = strCurVal
