@@ -2647,7 +2647,7 @@ L0:
         pTB.Close()
         If System.Runtime.InteropServices.Marshal.IsComObject(pTB) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pTB)
 
-        If pTryKeepVal AndAlso pComboBox.Items.Contains(strCurVal) Then
+        If pTryKeepVal AndAlso pComboBox.FindStringExact(strCurVal) >= 0 Then
             pComboBox.Text = strCurVal
         End If
 

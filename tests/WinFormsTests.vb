@@ -192,6 +192,8 @@ Public Class WinFormsTests
         Assert.Equal("Paris|Marseille|Paris 2", String.Join("|", cb.Items.Cast(Of Duplet)))
         Duplet.SelectCodeInCB(cb, "13")
         Assert.Equal("Marseille", cb.Text)
+        ADOTools.CBLoadFromQuery(cb, cn, "SELECT code, nom FROM ui_cb ORDER BY nom", True, False, True)
+        Assert.Equal("13", Duplet.SelectedCodeInCB(cb))
         cn.Execute("DROP TABLE ui_cb")
     End Sub
 End Class
