@@ -233,7 +233,7 @@ Public Class AdoJobsTests
         ' SQL Server text
         t.Columns("id").AutoIncrement = True
         Dim s = ADOTools.BuildCreateTableSQLFromDataTable(t, "other")
-        Assert.StartsWith("CREATE TABLE [other] (" & vbLf & " [id]  int  IDENTITY(1,1)  NOT NULL ,", s)
+        Assert.StartsWith("CREATE TABLE [other] (" & vbLf & " [id]  int  IDENTITY(0,1)  NOT NULL ,", s)
         Assert.Contains("[amount]  decimal ,", s)
         Assert.EndsWith("[free]  nvarchar(max) " & vbLf & ")", s)
         t.Columns.Add("flag", GetType(Boolean))
