@@ -1618,6 +1618,7 @@ L0:
                 DataTableToDB(pDS.Tables(n), pADOcn, pDeleteBefore,,,,, pPrgBarGlobal, False)
             Else
                 DataTableToDB(pDS.Tables(n), pADOcn, pDeleteBefore,,,,, pPrgBarEtape, True)
+                If pPrgBarGlobal IsNot Nothing Then pPrgBarGlobal.Value += 1
             End If
         Next
 
