@@ -94,8 +94,11 @@ Namespace ADODB
             Dim c As New OdbcConnection(ConnectionString)
             c.Open()
             Cn = c
-            Dim v As Object = NewCommand("SELECT MAXLEN FROM information_schema.CHARACTER_SETS WHERE CHARACTER_SET_NAME = @@character_set_results", CommandTimeout).ExecuteScalar()
-            If v IsNot Nothing AndAlso Not IsDBNull(v) Then BytesPerChar = CInt(v)
+            ' (every OdbcCommand is disposed: one left to the finalizer after a failed statement hangs Mono at exit)
+            Using q As OdbcCommand = NewCommand("SELECT MAXLEN FROM information_schema.CHARACTER_SETS WHERE CHARACTER_SET_NAME = @@character_set_results", CommandTimeout)
+                Dim v As Object = q.ExecuteScalar()
+                If v IsNot Nothing AndAlso Not IsDBNull(v) Then BytesPerChar = CInt(v)
+            End Using
         End Sub
 
         Friend Function NewCommand(pText As String, pTimeout As Integer) As OdbcCommand
@@ -267,16 +270,30 @@ Namespace ADODB
             Source = pSource
             _CursorType = pCursorType
             SyncLock pCn.Lock
-                Using r As OdbcDataReader = pCmd.ExecuteReader()
-                    Do
-                        If _Rows Is Nothing AndAlso r.FieldCount > 0 Then ReadResult(pCn, r)
-                        While r.Read()
-                        End While
-                    Loop While r.NextResult()
-                    r.Close()
-                    pRecordsAffected = r.RecordsAffected
-                End Using
+                ' the ODBC driver does not apply CommandTimeout: the statement is cancelled when its time runs out (0 = no limit)
+                Dim limit As Threading.Timer = Nothing
+                If pCmd.CommandTimeout > 0 Then limit = New Threading.Timer(AddressOf Cancel, pCmd, pCmd.CommandTimeout * 1000L, Threading.Timeout.Infinite)
+                Try
+                    Using c As OdbcCommand = pCmd, r As OdbcDataReader = c.ExecuteReader()
+                        Do
+                            If _Rows Is Nothing AndAlso r.FieldCount > 0 Then ReadResult(pCn, r)
+                            While r.Read()
+                            End While
+                        Loop While r.NextResult()
+                        r.Close()
+                        pRecordsAffected = r.RecordsAffected
+                    End Using
+                Finally
+                    If limit IsNot Nothing Then limit.Dispose()
+                End Try
             End SyncLock
+        End Sub
+
+        Private Shared Sub Cancel(pCmd As Object)
+            Try
+                CType(pCmd, OdbcCommand).Cancel()
+            Catch ex As Exception
+            End Try
         End Sub
 
         Private Sub ReadResult(pCn As Connection, r As OdbcDataReader)
@@ -394,13 +411,14 @@ Namespace ADODB
             List.Clear()
             If _Command.CommandType <> CommandTypeEnum.adCmdStoredProc Then Return
             SyncLock cn.Lock
-                Dim c As OdbcCommand = cn.NewCommand(_Command.CommandText, _Command.CommandTimeout)
-                c.CommandType = CommandType.StoredProcedure
-                OdbcCommandBuilder.DeriveParameters(c)
-                List.Add(New Parameter("RETURN_VALUE", ParameterDirection.ReturnValue))
-                For Each p As OdbcParameter In c.Parameters
-                    If p.Direction <> ParameterDirection.ReturnValue Then List.Add(New Parameter(p.ParameterName, p.Direction))
-                Next
+                Using c As OdbcCommand = cn.NewCommand(_Command.CommandText, _Command.CommandTimeout)
+                    c.CommandType = CommandType.StoredProcedure
+                    OdbcCommandBuilder.DeriveParameters(c)
+                    List.Add(New Parameter("RETURN_VALUE", ParameterDirection.ReturnValue))
+                    For Each p As OdbcParameter In c.Parameters
+                        If p.Direction <> ParameterDirection.ReturnValue Then List.Add(New Parameter(p.ParameterName, p.Direction))
+                    Next
+                End Using
             End SyncLock
         End Sub
     End Class

@@ -10,14 +10,15 @@ Namespace ADOX
         Function Names(pCn As ADODB.Connection, pSql As String, ParamArray pValues() As Object) As List(Of String)
             Dim ret As New List(Of String)
             SyncLock pCn.Lock
-                Dim c As OdbcCommand = pCn.NewCommand(pSql, pCn.CommandTimeout)
-                For Each v As Object In pValues
-                    c.Parameters.Add(New OdbcParameter("p" & c.Parameters.Count, v))
-                Next
-                Using r As OdbcDataReader = c.ExecuteReader()
-                    While r.Read()
-                        ret.Add(r.GetString(0))
-                    End While
+                Using c As OdbcCommand = pCn.NewCommand(pSql, pCn.CommandTimeout)
+                    For Each v As Object In pValues
+                        c.Parameters.Add(New OdbcParameter("p" & c.Parameters.Count, v))
+                    Next
+                    Using r As OdbcDataReader = c.ExecuteReader()
+                        While r.Read()
+                            ret.Add(r.GetString(0))
+                        End While
+                    End Using
                 End Using
             End SyncLock
             Return ret
@@ -116,7 +117,7 @@ Namespace ADOX
             Get
                 If _Indexes Is Nothing Then
                     _Indexes = New List(Of Index)
-                    For Each n As String In Schema.Names(_Cn, "SELECT INDEX_NAME FROM information_schema.STATISTICS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = ? GROUP BY INDEX_NAME ORDER BY MIN(SEQ_IN_INDEX), INDEX_NAME", _Name)
+                    For Each n As String In Schema.Names(_Cn, "SELECT DISTINCT INDEX_NAME FROM information_schema.STATISTICS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = ? ORDER BY INDEX_NAME", _Name)
                         _Indexes.Add(New Index(n))
                     Next
                 End If
