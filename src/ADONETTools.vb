@@ -86,25 +86,25 @@ Public Class ADONETTools
                 End If
 
                 If pAuthWin Then
-                    ConnectionString = "Integrated Security=SSPI;Data Source=$[SERVER]"
+                    ConnectionString = "Trusted_Connection=yes;Server=$[SERVER]"
                 Else
-                    ConnectionString = "Data Source=$[SERVER];User ID=$[Login];Password=$[Password]"
+                    ConnectionString = "Server=$[SERVER];Uid=$[Login];Pwd=$[Password]"
                 End If
 
-                ' The provider prefix follows the version: SQLNCLI10 for 2008, SQLNCLI11 for
-                ' 2012 and later, SQLNCLI for MSSQL and 2005. MySQL and ACCESS reach Case Else
+                ' The driver follows the version: Native Client 10.0 for 2008, 11.0 for 2012
+                ' and later, SQL Native Client for MSSQL and 2005. MySQL and ACCESS reach Case Else
                 ' and throw.
                 Select Case pServerType
                     Case en_DataServerTypes.MSSQL2008
-                        ConnectionString = "Provider=SQLNCLI10;" & ConnectionString
-                        StrBD = "Initial Catalog=$[DB]"
+                        ConnectionString = "Driver={SQL Server Native Client 10.0};" & ConnectionString
+                        StrBD = "Database=$[DB]"
                     Case en_DataServerTypes.MSSQL2012, en_DataServerTypes.MSSQL2014, en_DataServerTypes.MSSQL2016,
                          en_DataServerTypes.MSSQL2017, en_DataServerTypes.MSSQL2019
-                        ConnectionString = "Provider=SQLNCLI11;" & ConnectionString
-                        StrBD = "Initial Catalog=$[DB]"
+                        ConnectionString = "Driver={SQL Server Native Client 11.0};" & ConnectionString
+                        StrBD = "Database=$[DB]"
                     Case en_DataServerTypes.MSSQL, en_DataServerTypes.MSSQL2005
-                        ConnectionString = "Provider=SQLNCLI;" & ConnectionString
-                        StrBD = "Initial Catalog=$[DB]"
+                        ConnectionString = "Driver={SQL Native Client};" & ConnectionString
+                        StrBD = "Database=$[DB]"
                     Case en_DataServerTypes.HANADB
                         ' The driver name must match the process bitness, because a 32-bit
                         ' process can only load the 32-bit ODBC driver.
@@ -136,7 +136,7 @@ Public Class ADONETTools
     End Function
     ''' <summary>
     ''' pServerType is left at its default MSSQL2012. An ODBC connection built here therefore
-    ''' gets SQLNCLI11 unless pServer has the HANA "db@host:30013" form.
+    ''' gets the Native Client 11.0 driver unless pServer has the HANA "db@host:30013" form.
     ''' </summary>
     Public Shared Function CreateADONETCnx(pCnxType As Type, pServer As String, pLogin As String, pPassword As String, pAuthWin As Boolean, Optional pDB As String = Nothing) As System.Data.IDbConnection
         Dim ConnectionString As String = GetConnectionStringFromParameters(pCnxType, pServer, pLogin, pPassword, pAuthWin, pDB)
@@ -210,15 +210,15 @@ Public Class ADONETTools
     Public Shared Sub SqlExecuteScript(pCnx As Object, pFichierScript As String, Optional pIgnoreErreurs As Boolean = False)
         Dim sb As Text.StringBuilder
         Dim TextLine As String = ""
+        Dim srScript As IO.StreamReader = Nothing
+
+        srScript = New IO.StreamReader(pFichierScript)
 
         ' With pIgnoreErreurs, a failing batch is skipped and the loop goes on with the next
         ' one.
         If pIgnoreErreurs = True Then
             On Error Resume Next
         End If
-        Dim srScript As IO.StreamReader = Nothing
-
-        srScript = New IO.StreamReader(pFichierScript)
         TextLine = srScript.ReadLine
         Do While TextLine IsNot Nothing
             sb = New Text.StringBuilder
@@ -673,15 +673,15 @@ Public Class ADONETTools
                             If IsDBNull(OField) Then
                                 sbValeursInsert.Append("NULL,")
                             Else
-                                ' Access receives #MM/dd/yyyy#. Other targets receive
-                                ' dd/MM/yyyy unquoted. In both cases the time part is dropped,
-                                ' and '/' is the culture's date separator.
+                                ' Access receives #MM/dd/yyyy# (the time part dropped, '/' the
+                                ' culture's date separator). Other targets receive
+                                ' 'yyyy-MM-dd HH:mm:ss'.
                                 If IsAccess Then
                                     sbValeursInsert.Append("#")
                                     sbValeursInsert.Append(Format(OField, "MM/dd/yyyy"))
                                     sbValeursInsert.Append("#,")
                                 Else
-                                    sbValeursInsert.Append(Format(OField, "dd/MM/yyyy"))
+                                    sbValeursInsert.Append("'" & Objets.Date2SQL(OField, False, False) & "'")
                                     sbValeursInsert.Append(",")
                                 End If
                             End If
@@ -962,10 +962,9 @@ L0:
                 End If
             End If
 
-            ' VB compares pParamValue with Nothing by value, so 0, an empty string, False and
-            ' a default Date are all sent as NULL, not only a missing value. For example,
-            ' SetParams("qty", 0) binds DBNull.
-            If pParamValue = Nothing Then
+            ' Nothing and an empty Date are sent as NULL; 0, an empty string and False are
+            ' sent as they are.
+            If pParamValue Is Nothing OrElse (TypeOf pParamValue Is Date AndAlso pParamValue = Nothing) Then
                 _Command.Parameters(pParamName).Value = DBNull.Value
             Else
                 _Command.Parameters(pParamName).Value = pParamValue

@@ -69,7 +69,7 @@ Public Class ADONET_SQLRecordset
     End Function
 
     Public Function Open(ByVal pCnx As SqlConnection, pReqSql As String) As Boolean
-        Open(pReqSql, pCnx)
+        Return Open(pReqSql, pCnx)
     End Function
 
     Public Function MoveNext() As Boolean

@@ -1385,7 +1385,7 @@ Public Class ADOTools
                                         SBInsert.Append(Format(MyChampValue, "MM/dd/yyyy"))
                                         SBInsert.Append("#,")
                                     Else
-                                        SBInsert.Append(Format(MyChampValue, "dd/MM/yyyy"))
+                                        SBInsert.Append("'" & Objets.Date2SQL(MyChampValue, False, False) & "'")
                                         SBInsert.Append(",")
                                     End If
                                 End If
@@ -1419,6 +1419,7 @@ Public Class ADOTools
                             Case ADODB.DataTypeEnum.adVarBinary,
                                  ADODB.DataTypeEnum.adLongVarBinary
                                 'blobs non copiés
+                                SBInsert.Append("NULL,")
                             Case ADODB.DataTypeEnum.adBoolean
                                 If IsDBNull(MyChampValue) Then
                                     SBInsert.Append("0,")
@@ -1431,6 +1432,7 @@ Public Class ADOTools
                                 End If
                             Case Else
                                 frmMessageBoxOO.ShowMsg("ATTENTION: type " & Str(pTB.Fields(i).Type) & " inconnu !  -champ " & pTB.Fields(i).Name & " ignoré- ", 1, "OK", Nothing, Nothing, Nothing, frmMessageBoxOO.en_TypeMsg.avertissement)
+                                SBInsert.Append("NULL,")
                         End Select
                     End If
                 End If
@@ -1635,6 +1637,7 @@ L0:
         For Each idx As ADOX.Index In cat.Tables(strTable).Indexes
             pADOcn.Execute("DROP INDEX [" & idx.Name & "] ON [" & strTable & "]")
         Next
+        Return True
 
     End Function
 
@@ -2122,6 +2125,7 @@ L0:
                     Throw New Exception(LastErrorString & vbNewLine & "LastInsert : " & Verbose & vbNewLine & LastErrorSource)
                 End If
 
+                Background_Execute_Return = enBackground_Execute_Return.Running
                 ADOTools.Background_Execute.BeginInvoke(pADOcn, Verbose, Nothing, Nothing)
 
 
@@ -2714,11 +2718,13 @@ L0:
         End Sub
 
         Public Function ExecuteQuery(pReqSql As String) As Integer
+            Dim RecordsAffected As Object = 0
             SyncLock ADOTools.Background_Execute_Lock
                 SyncLock Instance_Lock
-                    ADOcn.Execute(pReqSql)
+                    ADOcn.Execute(pReqSql, RecordsAffected)
                 End SyncLock
             End SyncLock
+            Return RecordsAffected
         End Function
 
         Public Sub BeginTrans()

@@ -139,7 +139,7 @@ Public Class DataGridViewTools
             For Each dgvr As DataGridViewRow In pDGV.Rows
                 Dim nR As DataRow = dt.NewRow
                 For Each c As DataColumn In dt.Columns
-                    nR.Item(c.ColumnName) = dgvr.Cells.Item(c.ColumnName).Value
+                    nR.Item(c.ColumnName) = If(dgvr.Cells.Item(c.ColumnName).Value, DBNull.Value)
                 Next
                 dt.Rows.Add(nR)
             Next
@@ -193,7 +193,9 @@ Public Class DataGridViewTools
         Public Shared Function ClipBoardContainsRow() As Boolean
             Dim iData As IDataObject
             iData = Clipboard.GetDataObject
-            ' Csv is one of the formats GetClipboardContent puts on the clipboard.
+            ' Csv is one of the formats GetClipboardContent puts on the clipboard. Mono gives
+            ' Nothing for an empty clipboard.
+            If iData Is Nothing Then Return False
             Return (iData.GetDataPresent("Csv"))
         End Function
         Public Delegate Sub dlgCallEventModifiedRow(ByVal pRow As DataGridViewRow)

@@ -99,7 +99,7 @@ Public Class RawPrinterHelper
     ''' <returns>Retourne TRUE si OK sinon FALSE</returns>
     Public Shared Function SendFileToPrinter(szPrinterName As String, szFileName As String) As Boolean
 
-        Dim fs As New FileStream(szFileName, FileMode.Open)
+        Dim fs As New FileStream(szFileName, FileMode.Open, FileAccess.Read)
         Dim br As New BinaryReader(fs)
         ' The whole file is loaded into memory before sending.
         Dim bytes(fs.Length) As Byte
@@ -128,9 +128,9 @@ Public Class RawPrinterHelper
     Public Shared Function SendStringToPrinter(szPrinterName As String, szString As String) As Boolean
         Dim pBytes As IntPtr
         Dim dwCount As Integer
-        ' dwCount is the number of characters. StringToCoTaskMemAnsi converts the text to the
+        ' dwCount is the number of bytes. StringToCoTaskMemAnsi converts the text to the
         ' system ANSI code page.
-        dwCount = szString.Length
+        dwCount = Text.Encoding.Default.GetByteCount(szString)
         pBytes = Marshal.StringToCoTaskMemAnsi(szString)
         Dim bSuccess As Boolean = RawPrinterHelper.SendBytesToPrinter(szPrinterName, pBytes, dwCount)
         Marshal.FreeCoTaskMem(pBytes)

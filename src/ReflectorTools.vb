@@ -93,7 +93,7 @@ Public Class ReflectorTools
         Dim val As Object = pDataRow(col)
         Dim valOrig As Object = GetValueInMemberObject(pObject, pReflectorMember, pPropertyIdx)
         Dim valueType As Type = GetMemberValueType(pReflectorMember)
-        If valueType.IsEnum Then
+        If valueType.IsEnum AndAlso val IsNot DBNull.Value Then
             ' For enum members, the cell value is parsed with Enum.Parse before conversion.
             val = [Enum].Parse(valueType, val)
         End If

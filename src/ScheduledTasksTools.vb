@@ -1,8 +1,7 @@
 Public Class ScheduledTasksTools
     ''' <summary>
     ''' The name and the action are each wrapped in double quotes so that each reaches schtasks as
-    ''' one argument. Process.Start does not wait for schtasks to finish, so its outcome is not seen
-    ''' here.
+    ''' one argument. Create waits for schtasks to finish.
     ''' </summary>
     Public Shared Sub Create(pName As String, pAction As String, Optional pForceCreate As Boolean = True, Optional pInteractive As Boolean = True)
         Process.Start("schtasks", "/create /tn " _
@@ -10,7 +9,7 @@ Public Class ScheduledTasksTools
                                     & " /tr " _
                                     & Chr(34) & pAction & Chr(34) _
                                     & IIf(pForceCreate, " /F", "") _
-                                    & IIf(pInteractive, " /IT", ""))
+                                    & IIf(pInteractive, " /IT", "")).WaitForExit()
     End Sub
 
     Public Shared Sub Create(pName As String, pAction As String, pdate As Date, Optional pForceCreate As Boolean = True, Optional pInteractive As Boolean = True)
@@ -19,9 +18,9 @@ Public Class ScheduledTasksTools
                                     & " /tr " _
                                     & Chr(34) & pAction & Chr(34) _
                                     & " /sc once" _
-                                    & " /sd " & pdate.ToShortDateString() & " /st " & pdate.ToShortTimeString _
+                                    & " /sd " & pdate.ToShortDateString() & " /st " & pdate.ToString("HH:mm", Globalization.CultureInfo.InvariantCulture) _
                                     & IIf(pForceCreate, " /F", "") _
-                                    & IIf(pInteractive, " /IT", ""))
+                                    & IIf(pInteractive, " /IT", "")).WaitForExit()
     End Sub
 
     Public Shared Sub Execute(pName As String)

@@ -57,8 +57,8 @@ Public Class clsChrono
     End Property
 
     Overrides Function ToString() As String
-        ' Stops the timer, so Value stays fixed after ToString until Start is called again.
-        [Stop]()
+        ' Stops a running timer, so Value stays fixed after ToString until Start is called again.
+        If _StopTime = _StartTime Then [Stop]()
         Return _StartTime.ToString() + " -> " + _StopTime.ToString() + " = " + ValueSeconds.ToString + " secs"
     End Function
 

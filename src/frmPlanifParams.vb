@@ -131,7 +131,7 @@ Public Class frmPlanifParams
                 End If
 
                 'PLAGES AVANCEES - HORAIRES
-                If Prop.PlanifTime.ToString() <> "" Then
+                If Prop.PlanifTime <> "" Then
                     For i = 0 To Prop.PlanifTime.ToString().Split("|").Length - 1
                         Dim plage As String = Prop.PlanifTime.ToString().Split("|")(i)
                         lHoraires.Rows.Add()
@@ -211,7 +211,7 @@ Public Class frmPlanifParams
                             MsgBox("Le format des heures doit être HH:mm", MsgBoxStyle.Exclamation, Me.Text)
                             Exit Sub
                         End If
-                        If i > 0 Then PlanifDayHour &= "|"
+                        If PlanifDayHour <> "" Then PlanifDayHour &= "|"
                         PlanifDayHour &= plage & "-"
 
                         plage = lHoraires.Item("FinH", i).Value
@@ -256,7 +256,7 @@ Public Class frmPlanifParams
                         MsgBox("Le format des heures doit être HH:mm", MsgBoxStyle.Exclamation, Me.Text)
                         Exit Sub
                     End If
-                    If i > 0 Then PlanifDayHour &= "|"
+                    If PlanifDayHour <> "" Then PlanifDayHour &= "|"
                     PlanifDayHour &= plage
                 End If
             Next

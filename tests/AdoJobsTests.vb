@@ -68,13 +68,14 @@ Public Class AdoJobsTests
     ' Job 30
     <Fact>
     Public Sub CopyTable_MonoThread_RebuildsTableInOtherDatabase()
-        Exec(False, "DROP TABLE IF EXISTS ado2_cp", "CREATE TABLE ado2_cp (id int, name varchar(20), amount double, note text)",
-             "INSERT INTO ado2_cp VALUES (1,'O''Neil',2.5,'x'),(2,NULL,NULL,NULL),(3,'c',-1,'y')")
+        Exec(False, "DROP TABLE IF EXISTS ado2_cp", "CREATE TABLE ado2_cp (id int, name varchar(20), amount double, note text, d datetime, b blob)",
+             "INSERT INTO ado2_cp VALUES (1,'O''Neil',2.5,'x','2024-03-05 14:30:00',X'01'),(2,NULL,NULL,NULL,NULL,NULL),(3,'c',-1,'y',NULL,NULL)")
         Exec(True, "DROP TABLE IF EXISTS ado2_cp", "CREATE TABLE ado2_cp (other int)", "INSERT INTO ado2_cp VALUES (5)")
         Dim pb As New ProgressBar
-        Assert.True(ADOTools.CopyTable(Cnx(), Cnx(True), "ado2_cp", pProgressBar:=pb, pForceMonoThread:=True))
-        Assert.Equal("1|O'Neil|2.5|x;2||0|;3|c|-1|y", Rows("SELECT * FROM ado2_cp ORDER BY id", True))
-        Assert.Equal("id|int;name|varchar;amount|double;note|text", Rows(Cols2, True))
+        Assert.True(ADOTools.CopyTable(Cnx(), Cnx(True), "ado2_cp", ModeCompatibilite:="MSSQL", pProgressBar:=pb, pForceMonoThread:=True))
+        ' dates are copied with their time; a blob is left out (NULL)
+        Assert.Equal("1|O'Neil|2.5|x|03/05/2024 14:30:00|;2||0|||;3|c|-1|y||", Rows("SELECT * FROM ado2_cp ORDER BY id", True))
+        Assert.Equal("id|int;name|varchar;amount|double;note|text;d|datetime;b|varbinary", Rows(Cols2, True))
         Assert.Equal(3, pb.Maximum)
         Assert.Equal(3, pb.Value)
     End Sub
@@ -128,7 +129,7 @@ Public Class AdoJobsTests
         t.Rows(0)("amount") = 2.5
         Dim pb As New ProgressBar
         ADOTools.DataTableToDB(t, Cnx(), pPrgBar:=pb)
-        Assert.Equal("1|O'Neil|2.5|7;2|||7", WaitRows("1|O'Neil|2.5|7;2|||7", "SELECT * FROM ado2_dt ORDER BY id"))
+        Assert.Equal("1|O'Neil|2.5|7;2|||7", Rows("SELECT * FROM ado2_dt ORDER BY id"))
         Assert.Equal(2, pb.Maximum)
         Assert.Equal(2, pb.Value)
     End Sub
@@ -140,17 +141,25 @@ Public Class AdoJobsTests
         Const Q = "SELECT * FROM ado2_dr ORDER BY id, name"
         ' by row: the rows of the DataTable's keys are replaced
         ADOTools.DataTableToDB(DT("ado2_dr", {2, "B"}, {4, "d"}), cn, pDeleteBeforeByRow:=True, pKeyFieldForDeleteByRowOrUpdate:="id")
-        Assert.Equal("1|a;2|B;3|c;4|d", WaitRows("1|a;2|B;3|c;4|d", Q))
+        Assert.Equal("1|a;2|B;3|c;4|d", Rows(Q))
         ' parent table: the rows of a key found in the parent are deleted once, then every row is inserted
         Dim parent As New DataTable
         parent.Columns.Add("pid", GetType(Integer))
         parent.Rows.Add(1)
         parent.Rows.Add(3)
         ADOTools.DataTableToDB(DT("ado2_dr", {1, "x"}, {1, "y"}, {2, "z"}), cn, pKeyFieldForDeleteByRowOrUpdate:="id", pParentTable:=parent, pParentTableKeys:="pid")
-        Assert.Equal("1|x;1|y;2|B;2|z;3|c;4|d", WaitRows("1|x;1|y;2|B;2|z;3|c;4|d", Q))
+        Assert.Equal("1|x;1|y;2|B;2|z;3|c;4|d", Rows(Q))
         ' delete before: the table holds the DataTable's rows only
         ADOTools.DataTableToDB(DT("ado2_dr", {5, "e"}), cn, pDeleteBefore:=True)
-        Assert.Equal("5|e", WaitRows("5|e", Q))
+        Assert.Equal("5|e", Rows(Q))
+        ' many rows, one refused by the key: the call throws, and the rows before it stand
+        Exec(False, "ALTER TABLE ado2_dr ADD PRIMARY KEY (id)")
+        Dim many = DT("ado2_dr")
+        For i = 6 To 305
+            many.Rows.Add(If(i = 255, 5, i), "m")
+        Next
+        Assert.Contains("Duplicate", Assert.Throws(Of Exception)(Sub() ADOTools.DataTableToDB(many, cn)).Message)
+        Assert.Equal("250|254", Rows("SELECT COUNT(*), MAX(id) FROM ado2_dr"))
     End Sub
 
     <Fact>
@@ -164,7 +173,7 @@ Public Class AdoJobsTests
         t.Rows.Add("c", "C")
         ' one row of the key: updated; several: replaced; none: inserted
         ADOTools.DataTableToDB(t, Cnx(), pKeyFieldForDeleteByRowOrUpdate:="code", pUseUpdate:=True)
-        Assert.Equal("a|A1;b|B;c|C", WaitRows("a|A1;b|B;c|C", "SELECT * FROM ado2_du ORDER BY code, name"))
+        Assert.Equal("a|A1;b|B;c|C", Rows("SELECT * FROM ado2_du ORDER BY code, name"))
     End Sub
 
     <Fact>
@@ -181,7 +190,7 @@ Public Class AdoJobsTests
         ' once the table was emptied, stopping is refused
         ADOTools.DataTableToDB(t, cn, pDeleteBefore:=True)
         Assert.False(ADOTools.DataTableToDB_AskToStop())
-        Assert.Equal("1|a", WaitRows("1|a", "SELECT * FROM ado2_ds"))
+        Assert.Equal("1|a", Rows("SELECT * FROM ado2_ds"))
         For Each f As Action In {
                 Sub() ADOTools.DataTableToDB(t, cn, pDeleteBeforeByRow:=True, pKeyFieldForDeleteByRowOrUpdate:="id", pUseUpdate:=True),
                 Sub() ADOTools.DataTableToDB(t, cn, pDeleteBeforeByRow:=True),
@@ -205,12 +214,12 @@ Public Class AdoJobsTests
         Dim glob As New ProgressBar, etape As New ProgressBar
         ' one bar: a step a row
         ADOTools.DataSetToDB(ds, Cnx(), True, glob)
-        Assert.Equal("1|a;2|b;3|c", WaitRows("1|a;2|b;3|c", Q))
+        Assert.Equal("1|a;2|b;3|c", Rows(Q))
         Assert.Equal(3, glob.Maximum)
         Assert.Equal(3, glob.Value)
         ' two bars: a step a table, a step a row of the table
         ADOTools.DataSetToDB(ds, Cnx(), True, glob, etape)
-        Assert.Equal("1|a;2|b;3|c", WaitRows("1|a;2|b;3|c", Q))
+        Assert.Equal("1|a;2|b;3|c", Rows(Q))
         Assert.Equal(2, glob.Maximum)
         Assert.Equal(2, glob.Value)
         Assert.Equal(1, etape.Value)
@@ -321,14 +330,14 @@ Public Class AdoJobsTests
     Public Sub SynchroQuerying_CommitKeepsRollbackUndoes()
         Exec(False, "DROP TABLE IF EXISTS ado2_sy", "CREATE TABLE ado2_sy (id int)")
         Dim sq As New ADOTools.SynchroQuerying(Cnx())
-        sq.ExecuteQuery("INSERT INTO ado2_sy VALUES (1)")
+        Assert.Equal(2, sq.ExecuteQuery("INSERT INTO ado2_sy VALUES (1), (4)"))
         sq.BeginTrans()
         sq.ExecuteQuery("INSERT INTO ado2_sy VALUES (2)")
         sq.RollbackTrans()
         sq.BeginTrans()
         sq.ExecuteQuery("INSERT INTO ado2_sy VALUES (3)")
         sq.CommitTrans()
-        Assert.Equal("1;3", Rows("SELECT id FROM ado2_sy ORDER BY id"))
+        Assert.Equal("1;3;4", Rows("SELECT id FROM ado2_sy ORDER BY id"))
     End Sub
 
     <Fact>

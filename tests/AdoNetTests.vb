@@ -21,11 +21,11 @@ Public Class AdoNetTests
                      ADONETTools.GetConnectionStringFromParameters(GetType(SqlConnection), "srv", "u", "p", False, "db"))
         Assert.Equal("Integrated Security=SSPI;Data Source=srv",
                      ADONETTools.GetConnectionStringFromParameters(GetType(SqlConnection), "srv", "u", "p", True))
-        Assert.Equal("Provider=SQLNCLI10;Data Source=srv;User ID=u;Password=p;Initial Catalog=db",
+        Assert.Equal("Driver={SQL Server Native Client 10.0};Server=srv;Uid=u;Pwd=p;Database=db",
                      ADONETTools.GetConnectionStringFromParameters(T, "srv", "u", "p", False, "db", ADONETTools.en_DataServerTypes.MSSQL2008))
-        Assert.Equal("Provider=SQLNCLI11;Data Source=srv;User ID=u;Password=p",
+        Assert.Equal("Driver={SQL Server Native Client 11.0};Server=srv;Uid=u;Pwd=p",
                      ADONETTools.GetConnectionStringFromParameters(T, "srv", "u", "p", False, "", ADONETTools.en_DataServerTypes.MSSQL2019))
-        Assert.Equal("Provider=SQLNCLI;Integrated Security=SSPI;Data Source=srv;Initial Catalog=db",
+        Assert.Equal("Driver={SQL Native Client};Trusted_Connection=yes;Server=srv;Database=db",
                      ADONETTools.GetConnectionStringFromParameters(T, "srv", "u", "p", True, "db", ADONETTools.en_DataServerTypes.MSSQL2005))
         ' db@host:30013 is HANA whatever the server type given.
         Assert.Equal("DRIVER={" & If(Environment.Is64BitProcess, "HDBODBC", "HDBODBC32") & "};UID=u;PWD=p;SERVERNODE=host:30013;DATABASENAME=db",
@@ -80,6 +80,10 @@ Public Class AdoNetTests
                 ' Without pIgnoreErreurs the failing batch stops the script and reaches the caller.
                 Assert.ThrowsAny(Of Exception)(Sub() ADONETTools.SqlExecuteScript(cn, f))
                 Assert.Equal("1", Rows(cn, "SELECT id FROM anet_s ORDER BY id"))
+
+                ' A missing file throws, even when errors are skipped (run aside: the fault loops for ever).
+                Dim missing = Threading.Tasks.Task.Run(Sub() ADONETTools.SqlExecuteScript(cn, f & ".none", True))
+                Assert.IsType(Of IO.FileNotFoundException)(Assert.Throws(Of AggregateException)(Function() missing.Wait(10000)).InnerException)
                 Exec(cn, "DROP TABLE anet_s")
             End Using
         Finally
@@ -144,18 +148,18 @@ Public Class AdoNetTests
     <Fact>
     Public Sub CopyTableCreatesAndFillsTheDestination()
         Using src = TestEnv.OpenOdbc(), dst = TestEnv.OpenOdbc(True)
-            Exec(src, "DROP TABLE IF EXISTS anet_src", "CREATE TABLE anet_src (id INT, name VARCHAR(20), amount DECIMAL(10,2), bin VARBINARY(8))",
-                 "INSERT INTO anet_src VALUES (1, 'l''un', 1.25, 0x01), (2, NULL, -3.5, 0x02), (3, 'trois', NULL, NULL)")
+            Exec(src, "DROP TABLE IF EXISTS anet_src", "CREATE TABLE anet_src (id INT, name VARCHAR(20), amount DECIMAL(10,2), bin VARBINARY(8), d DATETIME)",
+                 "INSERT INTO anet_src VALUES (1, 'l''un', 1.25, 0x01, '2024-03-05 14:30:00'), (2, NULL, -3.5, 0x02, NULL), (3, 'trois', NULL, NULL, NULL)")
             Exec(dst, "DROP TABLE IF EXISTS anet_dst")
             Dim bar As New ProgressBar
 
-            Assert.True(ADONETTools.CopyTable(src, dst, "anet_src", "anet_dst", pProgressBar:=bar))
+            Assert.True(ADONETTools.CopyTable(src, dst, "anet_src", "anet_dst", "MSSQL", bar))
             Assert.Equal(3, bar.Maximum)
             Assert.Equal(3, bar.Value)
             ' Text keeps its quote, NULL text becomes '' and a NULL number 0; binary columns are
-            ' created but left empty.
-            Assert.Equal("1,l'un,1.25,;2,,-3.50,;3,trois,0.00,", Rows(dst, "SELECT * FROM anet_dst ORDER BY id"))
-            Assert.Equal("id,int;name,varchar;amount,decimal;bin,varbinary",
+            ' created but left empty; a date keeps its time.
+            Assert.Equal("1,l'un,1.25,,03/05/2024 14:30:00;2,,-3.50,,;3,trois,0.00,,", Rows(dst, "SELECT * FROM anet_dst ORDER BY id"))
+            Assert.Equal("id,int;name,varchar;amount,decimal;bin,varbinary;d,datetime",
                          Rows(dst, "SELECT COLUMN_NAME, DATA_TYPE FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = 'obsatix2' AND TABLE_NAME = 'anet_dst' ORDER BY ORDINAL_POSITION"))
         End Using
     End Sub
@@ -233,6 +237,11 @@ Public Class AdoNetTests
                     ins.SetParams("name", v)
                     ins.ExecuteNonQuery()
                 Next
+                ' 0 and "" are values, not NULL.
+                ins.SetParams("id", 0)
+                ins.SetParams("name", "")
+                ins.ExecuteNonQuery()
+                Assert.Equal("1", ADONETTools.GetOne(cn, "SELECT COUNT(*) FROM anet_st WHERE id = 0 AND name = ''"))
 
                 Dim sel = ADONETTools.Statement.Add("anet_sel", "SELECT id, name FROM anet_st WHERE id > ? ORDER BY name", cn, New Collection From {"min"})
                 Assert.True(sel.PrepareImediate(), sel.lastErrorString)

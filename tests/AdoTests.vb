@@ -141,7 +141,7 @@ Public Class AdoTests
         Dim cat As New ADOX.Catalog
         cat.ActiveConnection = cn
         Assert.Equal({"ado_ix", "PRIMARY"}, cat.Tables("ado_t").Indexes.Select(Function(i) i.Name).OrderBy(Function(n) n.ToUpper()).ToArray())
-        ADOTools.DropAllIndexes_Access(cn, "[ado_t]")
+        Assert.True(ADOTools.DropAllIndexes_Access(cn, "[ado_t]"))
         cat.ActiveConnection = cn
         Assert.Empty(cat.Tables("ado_t").Indexes)
         DropObjects(cn)

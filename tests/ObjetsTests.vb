@@ -83,5 +83,18 @@ Public Class ObjetsTests
         Assert.Equal("", Objets.StrDecrypt("en clair", "clé K", False))
         Assert.Equal("", Objets.StrDecrypt("", "clé K", False))
         Assert.Equal("en clair", Objets.StrDecrypt("en clair", "clé K", True))
+
+        ' ADONET_SQLRecordset with K reads the cipher through SqlClient, from a TDS peer.
+        Dim peer As New TdsPeer("v", secret)
+        Using cn As New SqlClient.SqlConnection(peer.ConnectionString)
+            cn.Open()
+            Dim rs As New ADONET_SQLRecordset With {.K = "clé K"}
+            Assert.True(rs.Open(cn, "SELECT v FROM t"))
+            Assert.Equal("Données client n°42", rs("v"))
+            rs.MoveNext()
+            Assert.True(rs.EOF)
+            rs.Close()
+        End Using
+        Assert.Equal({"SELECT v FROM t"}, peer.Batches)
     End Sub
 End Class

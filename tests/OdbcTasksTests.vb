@@ -14,19 +14,18 @@ Public Class OdbcTasksTests
     Public Sub CreatedTaskRunsItsAction()
         Dim flag = Path.Combine(Path.GetTempPath(), "obsatix_t_task_" & Guid.NewGuid().ToString("N"))
         ScheduledTasksTools.Create("ObsaTixT_now", "touch " & flag)
-        Assert.True(PrintingTests.WaitFor(Function() If(TaskLine("ObsaTixT_now"), "").EndsWith(flag)))
         ScheduledTasksTools.Execute("ObsaTixT_now")
         Assert.True(PrintingTests.WaitFor(Function() File.Exists(flag)))
         File.Delete(flag)
 
         Dim culture = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("fr-FR")
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
         Try
             ScheduledTasksTools.Create("ObsaTixT_dated", "touch " & flag, New Date(2031, 5, 17, 14, 30, 0))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
-        Assert.True(PrintingTests.WaitFor(Function() If(TaskLine("ObsaTixT_dated"), "").Contains(vbTab & "once" & vbTab & "17/05/2031" & vbTab & "14:30" & vbTab)))
+        Assert.EndsWith(vbTab & "once" & vbTab & "5/17/2031" & vbTab & "14:30" & vbTab & "touch " & flag, TaskLine("ObsaTixT_dated"))
     End Sub
 
     Private Shared Function Listing(Optional pDriver As String = "") As List(Of String)

@@ -54,14 +54,18 @@ Public Class PrintingTests
         Assert.False(RawPrinterHelper.IsPrinter("ObsaTixT_none"))
         Assert.False(RawPrinterHelper.SendStringToPrinter("ObsaTixT_none", "lost"))
 
-        Dim str = "ObsaTixT string " & Guid.NewGuid().ToString()
+        Dim str = "ObsaTixT café à 5€ " & Guid.NewGuid().ToString()
         Assert.True(RawPrinterHelper.SendStringToPrinter("ObsaTixA", str))
-        Assert.True(QueueFileHolds("ObsaTixA", System.Text.Encoding.ASCII.GetBytes(str)))
+        Assert.True(QueueFileHolds("ObsaTixA", System.Text.Encoding.UTF8.GetBytes(str)))
 
         Dim bytes = {CByte(27), CByte(64), CByte(0), CByte(255)}.Concat(Guid.NewGuid().ToByteArray()).ToArray()
         Dim tmp = Path.GetTempFileName()
         File.WriteAllBytes(tmp, bytes)
-        Assert.True(RawPrinterHelper.SendFileToPrinter("ObsaTixB", tmp))
+        ' The file is only read: it is sent while another reader holds it (as root, a read-only
+        ' file would still open for writing).
+        Using reader As New FileStream(tmp, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.True(RawPrinterHelper.SendFileToPrinter("ObsaTixB", tmp))
+        End Using
         Assert.True(QueueFileHolds("ObsaTixB", bytes))
         File.Delete(tmp)
 

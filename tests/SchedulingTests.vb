@@ -215,13 +215,26 @@ Public Class SchedulingTests
                     Assert.True(Ctl(f, "cPlanifUneFois_Date").Visible)
                     Assert.False(Ctl(f, "tPlanifDays").Visible)
                     Ctl(f, "cPlanifUneFois_Date").Value = Today.AddDays(3)
-                    Grid(f, {"09:15"})
+                    Grid(f, {""}, {"09:15"})
                     Ctl(f, "bValider").PerformClick()
                 End Sub
             saved = Drive(p, toOnce, log)
             Assert.Empty(log)
             Assert.True(saved)
             Assert.Equal("Une fois le " & Format(Today.AddDays(3), "dd/MM/yyyy") & " à 09:15", New clsPlanifTools(App, "S", "Dlg", True).ToString())
+
+            ' Weekdays and no time range open; a blank first range is left out.
+            Objets.LocalSaveSetting(App, "S", "Dlg", Regular(20, Interval_Type.secondes, "Lundi", Nothing, Now).ToXML())
+            Dim toRange As Action(Of Form) =
+                Sub(f)
+                    Assert.Equal("Lundi", CStr(Ctl(f, "lWeekDays").CheckedItems(0)))
+                    Grid(f, {"", ""}, {"10:00", "11:00"})
+                    Ctl(f, "bValider").PerformClick()
+                End Sub
+            saved = Drive(p, toRange, log)
+            Assert.Empty(log)
+            Assert.True(saved)
+            Assert.Equal("Toutes les 20 secondes les Lundi de 10:00 à 11:00", New clsPlanifTools(App, "S", "Dlg", True).ToString())
         Finally
             DeleteSetting(App)
         End Try

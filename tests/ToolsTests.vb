@@ -39,6 +39,7 @@ Public Class ToolsTests
         Assert.True(lap.Value < 500000)
 
         Dim s = c.ToString()
+        Assert.Equal(v, c.Value)
         Assert.EndsWith(" = " & c.ValueSeconds.ToString & " secs", s)
         Assert.StartsWith(c.StartTime.ToString() & " -> ", s)
     End Sub
@@ -90,7 +91,10 @@ Public Class ToolsTests
         Assert.True(ReflectorTools.SetValueInMemberFromDataRow(o, t.GetMember("Name")(0), r, "Libelle"))
         Assert.Equal("b", DirectCast(o, Sample).Name)
         r("Qty") = DBNull.Value
+        r("Color") = DBNull.Value
         Assert.False(ReflectorTools.SetValueInMemberFromDataRow(o, t.GetMember("Qty")(0), r))
+        Assert.False(ReflectorTools.SetValueInMemberFromDataRow(o, t.GetMember("Color")(0), r))
         Assert.Equal(5, DirectCast(o, Sample).Qty)
+        Assert.Equal(enColor.Green, DirectCast(o, Sample).Color)
     End Sub
 End Class

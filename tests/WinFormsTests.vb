@@ -66,6 +66,10 @@ Public Class WinFormsTests
         Assert.Equal("Col A", dt.Columns(0).Caption)
         Assert.Equal(2, dt.Rows.Count) ' the new-row placeholder comes along
         Assert.Equal("a2", dt.Rows(0)(0))
+        ' A typed column: the placeholder's empty cell comes as DBNull.
+        g.Columns.Add(New DataGridViewTextBoxColumn With {.Name = "Qte", .ValueType = GetType(Integer)})
+        g.Rows(0).Cells("Qte").Value = 3
+        Assert.Equal({3, DBNull.Value}, DataGridViewTools.DGVToDataTable(g).Rows.Cast(Of DataRow).Select(Function(r) r("Qte")))
 
         DataGridViewTools.DeleteAllRow(g)
         Assert.Equal("", Cells(g))
@@ -131,6 +135,8 @@ Public Class WinFormsTests
         Dim g = NewGrid({"a1", "b1"})
         g.SelectionMode = DataGridViewSelectionMode.CellSelect
         g.CurrentCell = g.Rows(0).Cells(1)
+        Clipboard.Clear()
+        Assert.False(DataGridViewTools.ClipBoardTools.ClipBoardContainsRow())
         Clipboard.SetText("v")
         Assert.False(DataGridViewTools.ClipBoardTools.ClipBoardContainsRow())
         DataGridViewTools.ClipBoardTools.InsertBeforeSelectedRow(g)
