@@ -755,6 +755,7 @@ L0:
                 Resume Next
             End If
         End If
+        If rsource.DataReader IsNot Nothing Then rsource.Close()
         Return False
     End Function
     ''' <summary>

@@ -701,10 +701,11 @@ Public Class ADOTools
                 If strCurrentDBName <> pDataBaseName Then
                     pADOcn.Execute("USE " & QuoteIdent(pDataBaseName, "[", "]"))
                 End If
-                strReq = "DROP TRIGGER """ & Objets.StrClean(pTriggerName, False) & """"
+                pADOcn.Execute("DROP TRIGGER """ & Objets.StrClean(pTriggerName, False) & """")
                 If strCurrentDBName <> pDataBaseName Then
                     pADOcn.Execute("USE " & QuoteIdent(strCurrentDBName, "[", "]"))
                 End If
+                Exit Sub
         End Select
 
         pADOcn.Execute(strReq)
@@ -1326,6 +1327,7 @@ Public Class ADOTools
         bFirst = False
 
         If Not pProgressBar Is Nothing Then pProgressBar.Value = 0
+        Background_Execute_Return = enBackground_Execute_Return.Ok
 
         SBInsert = New Text.StringBuilder
 
@@ -1444,11 +1446,18 @@ Public Class ADOTools
             End If
 
             bFirst = True
+            ' The previous background insert is waited for, and its failure goes to L0 with
+            ' its own request (strReq2 still holds it).
+            While Background_Execute_Return = enBackground_Execute_Return.Running
+                System.Windows.Forms.Application.DoEvents()
+            End While
+            If Background_Execute_Return = enBackground_Execute_Return.Failed Then Background_Execute_Return = enBackground_Execute_Return.Ok : Throw New Exception(LastErrorString)
             strReq2 = strReq & SBInsert.ToString(0, SBInsert.Length - 1) & ")"
 
             If pForceMonoThread Then
                 ADOdestination.Execute(strReq2, , 129)
             Else
+                Background_Execute_Return = enBackground_Execute_Return.Running
                 Background_Execute.BeginInvoke(ADOdestination, strReq2, Nothing, Nothing)
             End If
 
@@ -1460,6 +1469,10 @@ Public Class ADOTools
             pTB.MoveNext()
         Loop
 
+        While Background_Execute_Return = enBackground_Execute_Return.Running
+            System.Windows.Forms.Application.DoEvents()
+        End While
+        If Background_Execute_Return = enBackground_Execute_Return.Failed Then Background_Execute_Return = enBackground_Execute_Return.Ok : Throw New Exception(LastErrorString)
         pTB.Close()
 
         Debug.Print(lCount.ToString() & " enregistrements copiés.")
@@ -1524,6 +1537,7 @@ L0:
 
             pTB.MoveNext()
         Loop
+        pTB.Close()
 
         Return True
 
@@ -1607,7 +1621,9 @@ L0:
                 If AsyncResult Is Nothing OrElse AsyncResult.IsCompleted Then
                     AsyncResult = Background_Execute.BeginInvoke(ADOcn, Req, Nothing, Nothing)
                 Else
-                    ADOcn.Execute(Req)
+                    SyncLock Background_Execute_Lock
+                        ADOcn.Execute(Req)
+                    End SyncLock
                 End If
             End If
             Return True
@@ -1961,7 +1977,7 @@ L0:
                         DataTableToDB_ResultOfStopRequest = "Ok"
                         _DataTableToDB_IsRunning = False
                         _DataTableToDB_StopAsked = False
-                        Exit Sub
+                        Exit For
                     Else
                         DataTableToDB_ResultOfStopRequest = "Impossible actuellement"
                     End If
@@ -2397,7 +2413,7 @@ L0:
                                 End Try
                             Case TypeCode.DateTime
                                 Try
-                                    Dim DateFR As String = Objets.StrClean(rs_read(ctr)(ChampName).ToString(), False)
+                                    Dim DateFR As String = Objets.Date2SQL(CDate(rs_read(ctr)(ChampName)), False, False)
                                     If Not String.IsNullOrEmpty(DateFR) Then
                                         sb.Append("'")
                                         sb.Append(DateFR)
@@ -2609,7 +2625,7 @@ L0:
                 pCnx.Execute(sb.ToString())
             Catch ex As Exception
                 Debug.Print(ex.Message)
-                If Not pIgnoreErreurs Then Throw
+                If Not pIgnoreErreurs Then reader.Close() : Throw
             End Try
 
             If strUneLigne IsNot Nothing Then strUneLigne = reader.ReadLine()
@@ -2728,10 +2744,12 @@ L0:
         End Function
 
         Public Sub BeginTrans()
-            While TransLock
+            Do
+                SyncLock Instance_Lock
+                    If Not TransLock Then TransLock = True : Exit Do
+                End SyncLock
                 System.Windows.Forms.Application.DoEvents()
-            End While
-            TransLock = True
+            Loop
             SyncLock ADOTools.Background_Execute_Lock
                 SyncLock Instance_Lock
                     ADOcn.BeginTrans()

@@ -56,13 +56,14 @@ Public Class DataGridViewTools
                 ' An empty column name applies the replace to every column.
                 If pSelectionColonne = "" OrElse cell.OwningColumn.Name = pSelectionColonne Then
                     ' The IndexOf test is case-sensitive. An empty search string matches every
-                    ' cell, including cells with no value.
+                    ' cell, including cells with no value; inside the text it has nothing to
+                    ' replace.
                     If pRecherche = "" OrElse (cell.Value IsNot Nothing AndAlso cell.Value.ToString.IndexOf(pRecherche) >= 0) Then
                         If pMethodeRemplace = enTypeRemplace.RemplaceContenuCelluleEntier Then
                             ' The replacement is written as a String whatever the column's
                             ' value type is.
                             cell.Value = pRemplace
-                        Else
+                        ElseIf pRecherche <> "" Then
                             cell.Value = cell.Value.ToString.Replace(pRecherche, pRemplace)
                         End If
                     End If

@@ -152,7 +152,7 @@ Public Class ExecutionProperties
         Dim obStream As New System.IO.MemoryStream
         Dim formatter As New System.Runtime.Serialization.Formatters.Soap.SoapFormatter
         formatter.Serialize(obStream, Me)
-        Return System.Text.Encoding.UTF8.GetString(obStream.GetBuffer())
+        Return System.Text.Encoding.UTF8.GetString(obStream.ToArray())
     End Function
 
     Public Shared Function FromXML(ByVal sXML As String) As ExecutionProperties

@@ -18,6 +18,8 @@ Public Class ODBClib
 
     Public Declare Function SQLAllocEnv Lib "ODBC32.DLL" (ByRef env As IntPtr) As Short
 
+    Public Declare Function SQLFreeEnv Lib "ODBC32.DLL" (ByVal env As IntPtr) As Short
+
     ' The attributes go as bytes: Mono cuts a String argument at its first NUL, and the pairs are NUL-separated.
     Private Declare Function SQLConfigDataSource Lib "ODBCCP32.DLL" Alias "SQLConfigDataSource" (ByVal hwndParent As Integer, ByVal fRequest As Integer, ByVal lpszDriver As String, ByVal lpszAttributes As Byte()) As Integer
 
@@ -91,6 +93,7 @@ Public Class ODBClib
             ' Keeps the form responsive while the sources are listed.
             Application.DoEvents()
         Loop
+        SQLFreeEnv(env)
 
         MaCombo.SelectedIndex = 0
 

@@ -110,13 +110,8 @@ Public Class Printers
         Dim regKey As RegistryKey
         Dim subKey As RegistryKey
         regKey = Registry.CurrentUser
-        subKey = regKey.OpenSubKey("Software")
-        subKey = subKey.OpenSubKey("Microsoft")
-        subKey = subKey.OpenSubKey("Windows NT")
-        subKey = subKey.OpenSubKey("CurrentVersion")
-        subKey = subKey.OpenSubKey("Windows", True)
-        ' The value has the form "name,winspool,FILE:", for example "Office,winspool,FILE:". Only
-        ' the last key is opened writable.
+        subKey = regKey.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\Windows", True)
+        ' The value has the form "name,winspool,FILE:", for example "Office,winspool,FILE:".
         subKey.SetValue("Device", prtName & ",winspool,FILE:")
         subKey.Flush()
         subKey.Close()

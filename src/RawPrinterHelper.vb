@@ -17,7 +17,7 @@ Public Class RawPrinterHelper
 
     <DllImport("winspool.Drv", EntryPoint:="OpenPrinterW", CharSet:=CharSet.Unicode, SetLastError:=True, ExactSpelling:=True,
               CallingConvention:=CallingConvention.StdCall)>
-    Public Shared Function OpenPrinter(src As String, ByRef hPrinter As IntPtr, pd As Long) As Boolean
+    Public Shared Function OpenPrinter(src As String, ByRef hPrinter As IntPtr, pd As IntPtr) As Boolean
     End Function
 
     <DllImport("winspool.Drv", CharSet:=CharSet.Unicode, SetLastError:=True, ExactSpelling:=True,

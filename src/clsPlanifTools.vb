@@ -89,14 +89,15 @@ Public Class clsPlanifTools
 
     Public Function ShowParamsWindows() As Boolean
         Call getObjectProperties()
-        Dim frm As New frmPlanifParams
-        frm.Prop = execProp
-        ' Only OK replaces and saves the properties.
-        If frm.ShowDialog = DialogResult.OK Then
-            execProp = frm.Prop
-            Call SaveObjectProperties()
-            Return True
-        End If
+        Using frm As New frmPlanifParams
+            frm.Prop = execProp
+            ' Only OK replaces and saves the properties.
+            If frm.ShowDialog = DialogResult.OK Then
+                execProp = frm.Prop
+                Call SaveObjectProperties()
+                Return True
+            End If
+        End Using
         Return False
     End Function
 

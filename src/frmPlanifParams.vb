@@ -34,6 +34,7 @@ Public Class frmPlanifParams
             DebH.HeaderText = "Début"
             FinH.HeaderText = "Fin"
             FinH.Visible = True
+            lHoraires.Height = 90
         Else
             'PLANIF A HEURES FIXES
             lPlanif.Visible = True

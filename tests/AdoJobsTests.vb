@@ -33,17 +33,6 @@ Public Class AdoJobsTests
         End Using
     End Function
 
-    ''' <summary>Rows(pSql) once it is pExpected, or after 15 s: background inserts end after the call returns.</summary>
-    Private Shared Function WaitRows(pExpected As String, pSql As String, Optional pSecond As Boolean = False) As String
-        Dim sw = Diagnostics.Stopwatch.StartNew()
-        Dim r = Rows(pSql, pSecond)
-        While r <> pExpected AndAlso sw.ElapsedMilliseconds < 15000
-            Threading.Thread.Sleep(50)
-            r = Rows(pSql, pSecond)
-        End While
-        Return r
-    End Function
-
     ''' <summary>A DataTable pName with the columns id (Integer) and name (String).</summary>
     Private Shared Function DT(pName As String, ParamArray pRows As Object()()) As DataTable
         Dim t As New DataTable(pName)
@@ -85,7 +74,16 @@ Public Class AdoJobsTests
         Exec(False, "DROP TABLE IF EXISTS ado2_cpb", "CREATE TABLE ado2_cpb (id int, name varchar(20))", "INSERT INTO ado2_cpb VALUES (1,'a'),(2,'b'),(3,'c'),(4,'d')")
         Exec(True, "DROP TABLE IF EXISTS ado2_cpb2")
         Assert.True(ADOTools.CopyTable(Cnx(), Cnx(True), "ado2_cpb", "ado2_cpb2", pFiltre:="id>1"))
-        Assert.Equal("2|b;3|c;4|d", WaitRows("2|b;3|c;4|d", "SELECT * FROM ado2_cpb2 ORDER BY id", True))
+        Const Q = "SELECT * FROM ado2_cpb2 ORDER BY id"
+        Assert.Equal("2|b;3|c;4|d", Rows(Q, True))
+        ' a refused background insert is collected with its request, or ends the copy
+        Exec(True, "DELETE FROM ado2_cpb2 WHERE id <> 3", "ALTER TABLE ado2_cpb2 ADD PRIMARY KEY (id)")
+        Dim errs As New Collection
+        Assert.True(ADOTools.CopyTable(Cnx(), Cnx(True), "ado2_cpb", "ado2_cpb2", pAppend:=True, pColErreurs:=errs))
+        Assert.Equal("1|a;2|b;3|c;4|d", Rows(Q, True))
+        Assert.EndsWith("VALUES ( 3,'c')", CType(errs.Cast(Of Object).Single(), ADOTools.sErreurCopie).Requete)
+        Assert.False(ADOTools.CopyTable(Cnx(), Cnx(True), "ado2_cpb", "ado2_cpb2", pAppend:=True))
+        Assert.Contains("Duplicate entry '1'", ADOTools.LastErrorString)
     End Sub
 
     <Fact>
@@ -260,9 +258,12 @@ Public Class AdoJobsTests
             cn.Execute(s)
         Next
         Assert.Equal("1|O'b;2|b;3|c", Rows("SELECT * FROM ado2_sq ORDER BY id"))
-        ' delete before, INSERT OR IGNORE then UPDATE by key, other separators
-        Assert.Equal({"DELETE FROM `t`", "INSERT OR IGNORE INTO `t` (`id`, `name`) VALUES (1,'a') ;", "UPDATE `t` SET `id` = 1,`name` = 'a' WHERE 1=1  AND `name`='a'"},
-                     ADOTools.DataTableToSQL(DT("t", {1, "a"}), Nothing, True, False, "name", "`", "`", True).ToArray())
+        ' delete before, INSERT OR IGNORE then UPDATE by key, other separators; dates as SQL text
+        Dim t = DT("t", {1, "a"})
+        t.Columns.Add("d", GetType(Date))
+        t.Rows(0)("d") = #3/5/2024 2:30:00 PM#
+        Assert.Equal({"DELETE FROM `t`", "INSERT OR IGNORE INTO `t` (`id`, `name`, `d`) VALUES (1,'a','2024-03-05 14:30:00') ;", "UPDATE `t` SET `id` = 1,`name` = 'a',`d` = '2024-03-05 14:30:00' WHERE 1=1  AND `name`='a'"},
+                     ADOTools.DataTableToSQL(t, Nothing, True, False, "name", "`", "`", True).ToArray())
     End Sub
 
     ' Job 33

@@ -145,6 +145,14 @@ Public Class AdoTests
         cat.ActiveConnection = cn
         Assert.Empty(cat.Tables("ado_t").Indexes)
         DropObjects(cn)
+
+        ' SQL Server: a trigger of another database is dropped from inside it (db_name() made here)
+        cn.Execute("DROP FUNCTION IF EXISTS db_name; CREATE FUNCTION db_name() RETURNS varchar(64) RETURN DATABASE(); DROP TABLE IF EXISTS obsatix2.ado_t2; " &
+                   "CREATE TABLE obsatix2.ado_t2 (id int); CREATE TRIGGER obsatix2.ado_trg2 BEFORE INSERT ON obsatix2.ado_t2 FOR EACH ROW SET NEW.id = 1")
+        ADOTools.DropTrigger(cn, "obsatix2", "ado_trg2")
+        Assert.False(ADOTools.TriggerExists(cn, "obsatix2", "ado_trg2", MySQL))
+        Assert.Equal(Db, ADOTools.GetSelect(cn, "SELECT DATABASE()"))
+        cn.Execute("DROP FUNCTION db_name; DROP TABLE obsatix2.ado_t2")
     End Sub
 
     <Fact>

@@ -79,7 +79,8 @@ Public Class SchedulingTests
     <Fact>
     Public Sub Xml_RoundTrip_BothModes_KeepsDates()
         Dim last As Date = Now.AddDays(-3)
-        Dim r As ExecutionProperties = Regular(5, Interval_Type.secondes, "Lundi|Vendredi", "08:00-12:00", last)
+        Dim r As ExecutionProperties = Regular(5, Interval_Type.secondes, "Lundi|Vendredi", String.Join("|", Enumerable.Range(0, 20).Select(Function(h) $"{h:00}:00-{h:00}:30")), last)
+        Assert.DoesNotContain(vbNullChar, r.ToXML())
         Dim back As ExecutionProperties = ExecutionProperties.FromXML(r.ToXML())
         Assert.Equal(r.ToString(), back.ToString())
         Assert.Equal(last, back.LastExecution)
@@ -186,11 +187,14 @@ Public Class SchedulingTests
                     Assert.Equal("20:30", CStr(Ctl(f, "lHoraires").Item("DebH", 1).Value))
                     Assert.True(Ctl(f, "tPlanifDays").Visible)
                     Assert.False(Ctl(f, "tFreqScan").Visible)
+                    Ctl(f, "cPlanifName").Text = "chaque jour"
                     Ctl(f, "crExecRegul").Checked = True
                     Assert.True(Ctl(f, "tFreqScan").Visible)
                     Assert.False(Ctl(f, "cPlanifName").Visible)
                     Ctl(f, "chDefineRegulAv").Checked = True
                     Assert.True(Ctl(f, "lWeekDays").Visible)
+                    ' the time grid gives back the weekday list's place that daily mode took
+                    Assert.True(Ctl(f, "lHoraires").Bottom <= Ctl(f, "lWeekDays").Top)
                     Ctl(f, "tFreqScan").Text = "5"
                     Ctl(f, "cInterval").Text = "minutes"
                     Ctl(f, "lWeekDays").SetItemChecked(2, True)

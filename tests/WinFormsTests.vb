@@ -53,6 +53,9 @@ Public Class WinFormsTests
         Assert.Equal("x,x|a2,b2|x,x", Cells(g))
         DataGridViewTools.SearchAndReplace(g, DataGridViewTools.enSelectionLignes.Toutes, "B", "b", "c", DataGridViewTools.enTypeRemplace.RemplaceDansTexte)
         Assert.Equal("x,x|a2,c2|x,x", Cells(g))
+        ' an empty search has nothing to replace inside the text, empty cells included
+        DataGridViewTools.SearchAndReplace(g, DataGridViewTools.enSelectionLignes.Toutes, "", "", "y", DataGridViewTools.enTypeRemplace.RemplaceDansTexte)
+        Assert.Equal("x,x|a2,c2|x,x", Cells(g))
         DataGridViewTools.DeleteSelectedRows(g)
         Assert.Equal("a2,c2", Cells(g))
 
