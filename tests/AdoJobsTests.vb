@@ -4,7 +4,7 @@ Imports System.Threading.Tasks
 
 ''' <summary>
 ''' ADOTools' copy, DataTable, file, script, text, synchro, statement and background jobs
-''' (30, 31, 33, 35-38) on MariaDB through the ADODB stand-in. Setup and checks go through plain ODBC.
+''' on MariaDB through the ADODB stand-in. Setup and checks go through plain ODBC.
 ''' </summary>
 Public Class AdoJobsTests
 
@@ -54,7 +54,6 @@ Public Class AdoJobsTests
 
     Private Const Cols2 As String = "SELECT COLUMN_NAME, DATA_TYPE FROM information_schema.COLUMNS WHERE TABLE_SCHEMA='obsatix2' AND TABLE_NAME='ado2_cp' ORDER BY ORDINAL_POSITION"
 
-    ' Job 30
     <Fact>
     Public Sub CopyTable_MonoThread_RebuildsTableInOtherDatabase()
         Exec(False, "DROP TABLE IF EXISTS ado2_cp", "CREATE TABLE ado2_cp (id int, name varchar(20), amount double, note text, d datetime, b blob)",
@@ -117,7 +116,6 @@ Public Class AdoJobsTests
         Assert.Equal("varchar", Rows("SELECT DATA_TYPE FROM information_schema.COLUMNS WHERE TABLE_SCHEMA='obsatix' AND TABLE_NAME='ado2_rc' AND COLUMN_NAME='code'"))
     End Sub
 
-    ' Job 31
     <Fact>
     Public Sub DataTableToDB_InsertsCommonColumnsWithProgressBar()
         Exec(False, "DROP TABLE IF EXISTS ado2_dt", "CREATE TABLE ado2_dt (id int, name varchar(20), amount double, kept int DEFAULT 7)")
@@ -266,7 +264,6 @@ Public Class AdoJobsTests
                      ADOTools.DataTableToSQL(t, Nothing, True, False, "name", "`", "`", True).ToArray())
     End Sub
 
-    ' Job 33
     <Fact>
     Public Sub ReqToCSV_WritesQueryResult()
         Exec(False, "DROP TABLE IF EXISTS ado2_csv", "CREATE TABLE ado2_csv (id int, name varchar(20))", "INSERT INTO ado2_csv VALUES (1,'a""b'),(2,NULL)")
@@ -307,7 +304,6 @@ Public Class AdoJobsTests
         File.Delete(f)
     End Sub
 
-    ' Job 35
     <Fact>
     Public Sub BuildLikeEscapeOperator_MatchesUnderscoreLiterally()
         Exec(False, "DROP TABLE IF EXISTS ado2_like", "CREATE TABLE ado2_like (name varchar(20))", "INSERT INTO ado2_like VALUES ('a_b%'),('axb%'),('a_bc')")
@@ -326,7 +322,6 @@ Public Class AdoJobsTests
         Assert.Equal("False", ADOTools.ExistsSQLObjectInReqSql("SELECT @ClientsOld, 'ClientsOld-1', ClientsOlder", "ClientsOld"))
     End Sub
 
-    ' Job 36
     <Fact>
     Public Sub SynchroQuerying_CommitKeepsRollbackUndoes()
         Exec(False, "DROP TABLE IF EXISTS ado2_sy", "CREATE TABLE ado2_sy (id int)")
@@ -356,7 +351,6 @@ Public Class AdoJobsTests
         sq.RollbackTrans()
     End Sub
 
-    ' Job 37
     <Fact>
     Public Sub Statement_PreparedQueryAndNonQuery()
         Exec(False, "DROP TABLE IF EXISTS ado2_st", "CREATE TABLE ado2_st (id int, name varchar(20), d date)", "INSERT INTO ado2_st VALUES (1,'a',NULL),(2,'b',NULL)")
@@ -386,7 +380,6 @@ Public Class AdoJobsTests
         Next
     End Sub
 
-    ' Job 38
     <Fact>
     Public Sub Background_Execute_StatusAndLastErrorString()
         Exec(False, "DROP TABLE IF EXISTS ado2_bg", "CREATE TABLE ado2_bg (id int)")

@@ -1,7 +1,7 @@
 Imports System.Data.Odbc
 Imports System.Data.SqlClient
 
-''' <summary>ADONETTools and ADONET_ODBCRecordset on MariaDB through ODBC (jobs 17-23).</summary>
+''' <summary>ADONETTools and ADONET_ODBCRecordset on MariaDB through ODBC.</summary>
 Public Class AdoNetTests
     Private Shared Sub Exec(cn As OdbcConnection, ParamArray pSql() As String)
         For Each s In pSql

@@ -1,4 +1,4 @@
-''' <summary>ADOTools' ADO jobs (25-29, 32) on MariaDB through the ADODB stand-in, MySQL server type.</summary>
+''' <summary>ADOTools' ADO tools on MariaDB through the ADODB stand-in, MySQL server type.</summary>
 Public Class AdoTests
     Private Const MySQL As ADOTools.en_DataServerTypes = ADOTools.en_DataServerTypes.MySQL
     Private Const Db As String = "obsatix"
@@ -32,7 +32,7 @@ Public Class AdoTests
     End Sub
 
     <Fact>
-    Public Sub Job25_ConnectionStrings()
+    Public Sub ConnectionStrings_PerServerType()
         Assert.Equal("Provider=SQLNCLI10;Data Source=srv;User ID=u;Password=p;Initial Catalog=base",
                      ADOTools.BuildConnectionString("srv", ADOTools.en_DataServerTypes.MSSQL2008, "u", "p", False, "base"))
         Assert.Equal("Provider=SQLNCLI11;Integrated Security=SSPI;Data Source=srv",
@@ -50,7 +50,7 @@ Public Class AdoTests
     End Sub
 
     <Fact>
-    Public Sub Job26_ServerAndDatabases()
+    Public Sub ServerAndDatabases()
         Dim cn = Cnx()
         Assert.True(ADOTools.IsMultipleStatement(cn, MySQL))
         Assert.False(ADOTools.IsMultipleStatement(ADOTools.CreateADOCnx(TestEnv.OdbcString.Replace(";Option=67108864", "")), MySQL))
@@ -72,7 +72,7 @@ Public Class AdoTests
     End Sub
 
     <Fact>
-    Public Sub Job27_ExistenceAndColumns()
+    Public Sub ExistenceAndColumns()
         Dim cn = CnxWithObjects()
         Try
             ADOTools.OptimizationMode = ADOTools.enumModes.ModeAccess
@@ -116,7 +116,7 @@ Public Class AdoTests
     End Sub
 
     <Fact>
-    Public Sub Job28_DropAndAlter()
+    Public Sub DropAndAlter()
         Dim cn = CnxWithObjects()
         ADOTools.DropProcedure(cn, Db, "ado_p", MySQL)
         ADOTools.DropFunction(cn, Db, "ado_f", MySQL)
@@ -156,7 +156,7 @@ Public Class AdoTests
     End Sub
 
     <Fact>
-    Public Sub Job29_SelectsCountsAndDataTables()
+    Public Sub SelectsCountsAndDataTables()
         Dim cn = CnxWithTable()
         Assert.Equal("deux", ADOTools.GetSelect(cn, "SELECT name FROM ado_t WHERE id = 2"))
         Assert.Equal("", ADOTools.GetSelect(cn, "SELECT name FROM ado_t WHERE id = 99"))
@@ -211,7 +211,7 @@ Public Class AdoTests
     End Sub
 
     <Fact>
-    Public Sub Job32_ProcedureWithReturnValue()
+    Public Sub ProcedureWithReturnValue()
         Dim cn = CnxWithObjects()
         Assert.Equal(6, CInt(ADOTools.ExecuteProcedureWithReturnValue(cn, "ado_p", {5, "cinq"}, "r")))
         Assert.Equal("cinq", ADOTools.ExecuteProcedureWithReturnValue(cn, "ado_p", {5, "cinq"}, "S"))

@@ -2,7 +2,7 @@ Imports System.Data.Odbc
 Imports System.Globalization
 Imports System.IO
 
-''' <summary>Jobs 15 and 16: the schtasks stand-in, and DSNs through unixODBC.</summary>
+''' <summary>The schtasks stand-in, and DSNs through unixODBC.</summary>
 Public Class OdbcTasksTests
     Private Shared Function TaskLine(pName As String) As String
         Dim f = Environment.GetEnvironmentVariable("OBSATIX_SCHTASKS_FILE")

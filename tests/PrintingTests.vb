@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Runtime.InteropServices
 Imports Microsoft.Win32
 
-''' <summary>Jobs 13 and 14: the printers are the CUPS queues ObsaTixA and ObsaTixB of scripts/env.sh.</summary>
+''' <summary>The printers are the CUPS queues ObsaTixA and ObsaTixB of scripts/env.sh.</summary>
 Public Class PrintingTests
     Private Shared ReadOnly QueueDir As String = Environment.GetEnvironmentVariable("OBSATIX_PRINTER_DIR")
 

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports Microsoft.Win32
 Imports ObsaTix.ExecutionProperties
 
-''' <summary>Jobs 1-5: the schedule, its text and XML, clsPlanifTools and the settings dialog.</summary>
+''' <summary>The schedule, its text and XML, clsPlanifTools and the settings dialog.</summary>
 Public Class SchedulingTests
     Private Const App As String = "ObsaTixTestSched"
     ''' <summary>The dialog's weekday names, indexed by DayOfWeek.</summary>

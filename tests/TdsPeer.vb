@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Text
 
 ''' <summary>
-''' The server side of one SqlClient connection, for ADONET_SQLRecordset (job 24): just enough of
+''' The server side of one SqlClient connection, for ADONET_SQLRecordset: just enough of
 ''' TDS, SQL Server's protocol, on a loopback port. Pre-login without encryption, any login taken,
 ''' then each SQL batch is kept in Batches and answered with one NVARCHAR column holding pValues.
 ''' </summary>
