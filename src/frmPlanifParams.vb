@@ -39,8 +39,8 @@ Public Class frmPlanifParams
             'PLANIF A HEURES FIXES
             lPlanif.Visible = True
             cPlanifName.Visible = True
-            cPlanifUneFois_Date.Visible = If(cPlanifName.Text = "une fois", True, False)
-            tPlanifDays.Visible = If(cPlanifName.Text = "chaque mois", True, False)
+            cPlanifUneFois_Date.Visible = cPlanifName.Text = "une fois"
+            tPlanifDays.Visible = cPlanifName.Text = "chaque mois"
             ldescDays.Visible = tPlanifDays.Visible
             tFreqScan.Visible = False
             cInterval.Visible = False
@@ -48,8 +48,8 @@ Public Class frmPlanifParams
 
             ' The day label is hidden only for the daily mode. The weekday list, month-day box and
             ' date picker share one spot, so the label serves whichever of them is visible.
-            lDays.Visible = If(cPlanifName.Text = "chaque jour", False, True)
-            lWeekDays.Visible = If(cPlanifName.Text = "chaque semaine", True, False)
+            lDays.Visible = cPlanifName.Text <> "chaque jour"
+            lWeekDays.Visible = cPlanifName.Text = "chaque semaine"
             lHeures.Visible = True
             lHoraires.Visible = True
             FinH.Visible = False
@@ -112,9 +112,9 @@ Public Class frmPlanifParams
 
             'INTERVALE DE BASE
             Select Case Prop.ExecIntervalType
-                Case ExecutionProperties.Interval_Type.heures : cInterval.Text = "heures" : Exit Select
-                Case ExecutionProperties.Interval_Type.minutes : cInterval.Text = "minutes" : Exit Select
-                Case ExecutionProperties.Interval_Type.secondes : cInterval.Text = "secondes" : Exit Select
+                Case ExecutionProperties.Interval_Type.heures : cInterval.Text = "heures"
+                Case ExecutionProperties.Interval_Type.minutes : cInterval.Text = "minutes"
+                Case ExecutionProperties.Interval_Type.secondes : cInterval.Text = "secondes"
             End Select
             tFreqScan.Text = Prop.FreqScan.ToString()
 
@@ -152,8 +152,8 @@ Public Class frmPlanifParams
         Else
             crExecPlanif.Checked = True
             Select Case Prop.ExecPlanifType
-                Case ExecutionProperties.Planif_Type.Chaque_jour : cPlanifName.Text = "chaque jour" : Exit Select
-                Case ExecutionProperties.Planif_Type.Chaque_mois : cPlanifName.Text = "chaque mois" : tPlanifDays.Text = Prop.ExecPlanifDay.ToString().Replace("|", ",") : Exit Select
+                Case ExecutionProperties.Planif_Type.Chaque_jour : cPlanifName.Text = "chaque jour"
+                Case ExecutionProperties.Planif_Type.Chaque_mois : cPlanifName.Text = "chaque mois" : tPlanifDays.Text = Prop.ExecPlanifDay.ToString().Replace("|", ",")
                 Case ExecutionProperties.Planif_Type.Chaque_semaine
                     cPlanifName.Text = "chaque semaine"
                     If Prop.ExecPlanifDay <> "" Then
@@ -161,8 +161,7 @@ Public Class frmPlanifParams
                             lWeekDays.SetItemChecked(lWeekDays.Items.IndexOf(Prop.ExecPlanifDay.ToString().Split("|")(i)), True)
                         Next i
                     End If
-                    Exit Select
-                Case ExecutionProperties.Planif_Type.Une_fois : cPlanifName.Text = "une fois" : cPlanifUneFois_Date.Value = Prop.ExecPlanifDay : Exit Select
+                Case ExecutionProperties.Planif_Type.Une_fois : cPlanifName.Text = "une fois" : cPlanifUneFois_Date.Value = Prop.ExecPlanifDay
             End Select
 
             If Prop.PlanifTime <> "" Then
@@ -233,9 +232,9 @@ Public Class frmPlanifParams
             Prop.ExecutionType = ExecutionProperties.Exec_Type.Regulier
             Prop.FreqScan = CInt(tFreqScan.Text)
             Select Case cInterval.Text
-                Case "heures" : Prop.ExecIntervalType = ExecutionProperties.Interval_Type.heures : Exit Select
-                Case "minutes" : Prop.ExecIntervalType = ExecutionProperties.Interval_Type.minutes : Exit Select
-                Case "secondes" : Prop.ExecIntervalType = ExecutionProperties.Interval_Type.secondes : Exit Select
+                Case "heures" : Prop.ExecIntervalType = ExecutionProperties.Interval_Type.heures
+                Case "minutes" : Prop.ExecIntervalType = ExecutionProperties.Interval_Type.minutes
+                Case "secondes" : Prop.ExecIntervalType = ExecutionProperties.Interval_Type.secondes
             End Select
             ' ExecPlanifDay holds weekday names here. In fixed-time mode it holds names, month
             ' days or a date, depending on ExecPlanifType.
@@ -269,9 +268,7 @@ Public Class frmPlanifParams
             'PAR QUOI ON DECLANCHE LE PLANIFIE : CHAQUE JOUR, MENSUEL, HEBDO OU UNE FOIS
             Select Case cPlanifName.Text
                 Case "chaque jour"
-                    cPlanifName.Text = "chaque jour"
                     Prop.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_jour
-                    Exit Select
 
                 Case "chaque mois"
                     PlanifWeekDayName = ""
@@ -301,7 +298,6 @@ Public Class frmPlanifParams
                     Else
                         Prop.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_mois
                     End If
-                    Exit Select
 
                 Case "chaque semaine"
                     If PlanifWeekDayName = "" Then
@@ -310,13 +306,11 @@ Public Class frmPlanifParams
                     Else
                         Prop.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_semaine
                     End If
-                    Exit Select
 
                 Case "une fois"
                     Prop.ExecPlanifType = ExecutionProperties.Planif_Type.Une_fois
                     ' The date is read back into the picker from ExecPlanifDay on the next load.
                     PlanifWeekDayName = cPlanifUneFois_Date.Value
-                    Exit Select
             End Select
 
             'PARAMETRES MODE PLANIFIE
