@@ -14,11 +14,7 @@ Public Class ADONETTools
     ''' and LastErrorString, not by exception.
     ''' </summary>
     Public Shared Sub Background_Execute(ByRef ADOdestination As OdbcConnection, ReqSql As String)
-        Dim LocalADONETCn As OdbcConnection
-
-        LocalADONETCn = ADOdestination
-        Proc_Background_Execute(LocalADONETCn, ReqSql)
-        ADOdestination = LocalADONETCn
+        Proc_Background_Execute(ADOdestination, ReqSql)
     End Sub
     ''' <summary>
     ''' Running is visible only while Proc_Background_Execute holds the lock. Afterwards it is
@@ -140,9 +136,7 @@ Public Class ADONETTools
     ''' </summary>
     Public Shared Function CreateADONETCnx(pCnxType As Type, pServer As String, pLogin As String, pPassword As String, pAuthWin As Boolean, Optional pDB As String = Nothing) As System.Data.IDbConnection
         Dim ConnectionString As String = GetConnectionStringFromParameters(pCnxType, pServer, pLogin, pPassword, pAuthWin, pDB)
-        Dim NewCnx As System.Data.IDbConnection = CreateADONETCnx(pCnxType, ConnectionString)
-
-        Return NewCnx
+        Return CreateADONETCnx(pCnxType, ConnectionString)
     End Function
     ''' <summary>
     ''' The type needs a constructor taking a connection string. The connection is returned

@@ -70,7 +70,7 @@ Public Class ODBClib
             ' Permet de récupérer le nom du driver
             Source.Value = Space$(1024)
             Desc.Value = Space$(1024)
-            retval = SQLDataSources(env, 1, Source.Value, 1024, SourceLen, Desc.Value, 1024, DescLen)
+            retval = SQLDataSources(env, SQL_FETCH_NEXT, Source.Value, 1024, SourceLen, Desc.Value, 1024, DescLen)
 
             ' Only the first SourceLen characters form the name, and the same holds for DescLen
             ' and the description.

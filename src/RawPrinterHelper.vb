@@ -72,7 +72,7 @@ Public Class RawPrinterHelper
 
         ' Each step is undone only when it succeeded, in reverse order: page, then document, then
         ' printer handle.
-        If RawPrinterHelper.OpenPrinter(szPrinterName, hPrinter, 0) Then
+        If RawPrinterHelper.OpenPrinter(szPrinterName, hPrinter, IntPtr.Zero) Then
             If RawPrinterHelper.StartDocPrinter(hPrinter, 1, di) Then
                 If RawPrinterHelper.StartPagePrinter(hPrinter) Then
                     ' The result is True whenever WritePrinter returns True, whatever dwWritten
@@ -148,7 +148,7 @@ Public Class RawPrinterHelper
 
         ' Opening the printer is the test itself. The handle is closed right away and only
         ' OpenPrinter's result is returned.
-        bSuccess = RawPrinterHelper.OpenPrinter(pPrinterName, pHandlePrinter, 0)
+        bSuccess = RawPrinterHelper.OpenPrinter(pPrinterName, pHandlePrinter, IntPtr.Zero)
         RawPrinterHelper.ClosePrinter(pHandlePrinter)
 
         Return bSuccess

@@ -138,10 +138,9 @@ Public Class ReflectorTools
         ' When pObject is itself a Type, members are looked up on that type rather than on
         ' System.RuntimeType.
         If pObject.GetType.Name = "RuntimeType" Then
-            Dim t As Object = pObject
             ' Only the first match is returned, and a name with no match throws
             ' IndexOutOfRangeException.
-            Return t.GetMember(pMemberName)(0)
+            Return pObject.GetMember(pMemberName)(0)
         Else
             Return pObject.GetType.GetMember(pMemberName)(0)
         End If

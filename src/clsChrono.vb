@@ -38,9 +38,8 @@ Public Class clsChrono
 
     Public ReadOnly Property ValueSeconds() As Double
         Get
-            Dim o As Long = Value
             ' 10,000,000 ticks per second, e.g. 25,000,000 ticks gives 2.5.
-            Return Math.Round(o / 10000000, 2)
+            Return Math.Round(Value / 10000000, 2)
         End Get
     End Property
 
