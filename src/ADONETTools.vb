@@ -518,7 +518,7 @@ Public Class ADONETTools
         Dim reqsql, reqsqlins As String
         Dim i As Integer
         Dim ChaineCreate As String
-        Dim y As Long = 0
+        Dim lCount As Long = 0
         Dim Entete As Boolean
         Dim ColCount As Integer
         Dim IsAccess As Boolean
@@ -701,7 +701,7 @@ Public Class ADONETTools
 
             ADONETTools.SqlExecute(ADOdestination, reqsqlins)
 
-            y += 1
+            lCount += 1
 
             If pProgressBar IsNot Nothing Then
                 pProgressBar.Value += 1
@@ -712,7 +712,7 @@ Public Class ADONETTools
             rsource.MoveNext()
         End While
         rsource.Close()
-        Debug.Print(y.ToString & " enregistrements copiés.")
+        Debug.Print(lCount.ToString & " enregistrements copiés.")
 
         Return True
 ' Error handler for everything after On Error GoTo L0. Err &H80004005 re-runs the failing

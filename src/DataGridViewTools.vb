@@ -269,17 +269,17 @@ Public Class DataGridViewTools
                                     Dim cc As DataGridViewComboBoxCell = CType(c, DataGridViewComboBoxCell)
                                     Dim icItemsCount As Integer = cc.Items.Count
                                     Dim indexComboBoxItem As Integer = 0
-                                    Dim header As String = ClipBoardColumns(i)
+                                    Dim ClipBoardValue As String = ClipBoardColumns(i)
 
                                     'cas pour les combo issues direct d'une vue SQL
                                     If icItemsCount > 0 AndAlso cc.Items(0).GetType Is GetType(DataRowView) Then
                                         'On itere jusqu'a trouver la valeur du Combo seulement en 0, 1, 2 & 3
                                         'Bidouille quand on a un code+lib on considere les 4 premieres colonnes
                                         While (indexComboBoxItem < icItemsCount AndAlso
-                                            (CType(cc.Items(indexComboBoxItem), DataRowView)(0).ToString <> header _
-                                            AndAlso CType(cc.Items(indexComboBoxItem), DataRowView)(1).ToString <> header _
-                                            AndAlso CType(cc.Items(indexComboBoxItem), DataRowView)(2).ToString <> header _
-                                            AndAlso CType(cc.Items(indexComboBoxItem), DataRowView)(3).ToString <> header))
+                                            (CType(cc.Items(indexComboBoxItem), DataRowView)(0).ToString <> ClipBoardValue _
+                                            AndAlso CType(cc.Items(indexComboBoxItem), DataRowView)(1).ToString <> ClipBoardValue _
+                                            AndAlso CType(cc.Items(indexComboBoxItem), DataRowView)(2).ToString <> ClipBoardValue _
+                                            AndAlso CType(cc.Items(indexComboBoxItem), DataRowView)(3).ToString <> ClipBoardValue))
                                             indexComboBoxItem += 1
                                         End While
                                         ' When nothing matches, the combo cell keeps its
@@ -291,7 +291,7 @@ Public Class DataGridViewTools
                                     Else
                                         'On itere jusqu'a trouver la valeur du Combo
                                         While (indexComboBoxItem < icItemsCount _
-                                               AndAlso cc.Items(indexComboBoxItem).ToString <> header)
+                                               AndAlso cc.Items(indexComboBoxItem).ToString <> ClipBoardValue)
                                             indexComboBoxItem += 1
                                         End While
                                         If (indexComboBoxItem < icItemsCount) Then

@@ -25,11 +25,11 @@ Public Class clsChrono
 
     Public ReadOnly Property Value As Long
         Get
-            Dim o As DateTime = DateTime.Now
+            Dim EndTime As DateTime = DateTime.Now
             ' Before Stop, the interval runs up to now. After Stop, it is frozen at StopTime.
             ' If Stop lands on the same tick as Start, the timer still counts as running.
-            If _StopTime <> _StartTime Then o = _StopTime
-            Value = o.Ticks - _StartTime.Ticks
+            If _StopTime <> _StartTime Then EndTime = _StopTime
+            Value = EndTime.Ticks - _StartTime.Ticks
             ' With AutoReset, every read of Value restarts the timer, so it returns the lap
             ' since the previous read. ValueSeconds and ToString read Value too.
             If _AutoReset Then Start()
