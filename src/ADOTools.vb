@@ -1164,9 +1164,9 @@ Public Class ADOTools
                 ADOdestination.Execute(ReqSql, , 129)
                 Background_Execute_Return = enBackground_Execute_Return.Ok
             Catch ex As Exception
-                Background_Execute_Return = enBackground_Execute_Return.Failed
                 ADOTools.LastErrorString = ex.Message
                 ADOTools.LastErrorSource = ex.StackTrace
+                Background_Execute_Return = enBackground_Execute_Return.Failed
                 Debug.Print("FATAL ERROR : Exception : " & ex.Message)
             End Try
         End SyncLock

@@ -81,8 +81,12 @@ Public Class AdoJobsTests
         Assert.True(ADOTools.CopyTable(Cnx(), Cnx(True), "ado2_cpb", "ado2_cpb2", pAppend:=True, pColErreurs:=errs))
         Assert.Equal("1|a;2|b;3|c;4|d", Rows(Q, True))
         Assert.EndsWith("VALUES ( 3,'c')", CType(errs.Cast(Of Object).Single(), ADOTools.sErreurCopie).Requete)
-        Assert.False(ADOTools.CopyTable(Cnx(), Cnx(True), "ado2_cpb", "ado2_cpb2", pAppend:=True))
-        Assert.Contains("Duplicate entry '1'", ADOTools.LastErrorString)
+        ' repeated: the background insert's message must be set before its failure shows
+        Dim src = Cnx(), dst = Cnx(True)
+        For i = 1 To 300
+            Assert.False(ADOTools.CopyTable(src, dst, "ado2_cpb", "ado2_cpb2", pAppend:=True))
+            Assert.Contains("Duplicate entry '1'", ADOTools.LastErrorString)
+        Next
     End Sub
 
     <Fact>
