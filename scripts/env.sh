@@ -11,6 +11,10 @@ if ! dpkg -s $PKGS >/dev/null 2>&1; then
     DEBIAN_FRONTEND=noninteractive $SUDO apt-get install -y -qq --no-install-recommends $PKGS >/dev/null
 fi
 mkdir -p "$RUN"
+# odbc-mariadb registers its driver with Threading=0: unixODBC then lets Mono's finalizer thread free a
+# statement handle while another thread works on the same connection, which can leave a call waiting
+# for ever. Threading=2 serializes the calls on each connection, as the Windows driver manager does.
+grep -q '^Threading=0' /etc/odbcinst.ini && $SUDO sed -i '/^\[MariaDB Unicode\]/,/^\[/ s/^Threading=0/Threading=2/' /etc/odbcinst.ini
 
 # MariaDB on 127.0.0.1:3306, data directory of its own, the stand-in for the database servers.
 export OBSATIX_DB_PORT=3306
